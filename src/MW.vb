@@ -947,6 +947,24 @@ NEXTTAMA:
             End If
         End If
     End Sub
+    Public Sub TekiMove()                       '敵の動き
+        Dim k As Integer
+
+        For k = 0 To 60
+            With Tool.Enemy(k)
+                If .Shown Then
+                    .Frame = .Frame + 1
+                    .FlagTim = .FlagTim + 1
+                    Select Case .EType
+                        Case 42, 43                     '爆発
+                            If .Frame Mod 4 = 0 Then .EType = .EType + 1
+                        Case 44
+                            If .Frame Mod 4 = 0 Then .Shown = False
+                    End Select
+                End If
+            End With
+        Next
+    End Sub
     Public Sub BossAnim(ByVal Frame As Integer)
         ' Frame 1 fades the music, frame 300 starts track 6, the window shows until 320, and the
         ' warning blinks between frames 40 and 280.

@@ -130,6 +130,13 @@ Module Scene
     End Sub
 
 
+    Sub Ending()
+        If FlagTim = 1 Then OpenMidi(8)
+        DrawTitle()
+        RefreshWindow(1)
+    End Sub
+
+
     Sub CreateOmakeFile()
 
         Dim omakebuf() As Byte, i As Integer, [of] As String
@@ -139,7 +146,7 @@ Module Scene
         ' An existing omake.txt is never overwritten.
         If Dir([of]) <> "" Then Exit Sub
 
-        ReadMyResource(FILE_43, omakebuf)
+        omakebuf = LoadMyResData(43)
         For i = 0 To UBound(omakebuf)
             ' The resource bytes are stored inverted, and XOR with &HFF restores them before
             ' writing.

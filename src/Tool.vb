@@ -190,6 +190,7 @@ Module Tool
     Public Const SrcPaint As Integer = &HEE0086
     Public Const BlackNess As Integer = &H42
     Public Const WhiteNess As Integer = &HFF0062
+    Public Const RADIAN As Double = 0.017453292222222222
     Public Sub Main()
         PlayStage = 0
         Win.Show()
