@@ -950,20 +950,658 @@ NEXTTAMA:
     Public Sub TekiMove()                       '敵の動き
         Dim k As Integer
 
+        ' Each shown enemy ages by one frame and moves by its type: the stage's enemies (ZakoMove),
+        ' the shapes and shots that bosses make (EnergyMove), the parts that hang on a boss
+        ' through Link (KodomoMove) and the bosses (BossMove). Explosions step 42 -> 43 -> 44 ->
+        ' gone, 4 frames each.
         For k = 0 To 60
             With Tool.Enemy(k)
                 If .Shown Then
                     .Frame = .Frame + 1
                     .FlagTim = .FlagTim + 1
                     Select Case .EType
+                        Case 0 To 13, 15, 22, 23, 25, 26, 37 To 41, 46 : Call ZakoMove(k)
+                        Case 18, 20, 21, 27 To 30 : Call EnergyMove(k)
+                        Case 14, 17, 19, 24, 36, 47 : Call KodomoMove(k)
+                        Case 16, 31 To 35, 48 : Call BossMove(k)
                         Case 42, 43                     '爆発
                             If .Frame Mod 4 = 0 Then .EType = .EType + 1
                         Case 44
                             If .Frame Mod 4 = 0 Then .Shown = False
+                        Case 45                         '回復アイテム: 取られるか画面から出るまで左へ漂う
+                            .x = .x - 0.6
+                            .y = .y + 0.3 * Math.Sin(.Frame / 20)
+                            If .x < -8 Then .Shown = False
                     End Select
                 End If
             End With
         Next
+    End Sub
+
+    '------------------------------------------------------------------
+    Private Sub ZakoMove(ByVal k As Integer)       '雑魚の動き
+        Dim N As Integer, Sp As Single, R As Single, A As Single
+
+        N = Tool.Nanido
+        Sp = TamaSp()
+        With Tool.Enemy(k)
+            Select Case .EType
+                Case 0          '上下に揺れながら左へ (倒すと回復アイテム)
+                    .x = .x - 1
+                    .y = .y + .Param2
+                    If .y < 8 Or .y > 142 Then .Param2 = -.Param2
+                    If .FlagTim Mod (120 - N * 8) = 0 Then Nerau(k, Sp)
+                Case 1          '自機の高さへ少し寄りながら速く左へ
+                    .x = .x - .Param1
+                    .y = .y + .Param2
+                    If N > 0 And .FlagTim = 30 Then Nerau(k, Sp)
+                Case 2          '真っ直ぐ速く左へ
+                    .x = .x - .Param1
+                Case 3          '出た時の自機の方へゆっくり (Param2 はラジアン)。倒すと弾が散る
+                    .x = .x - .Param1 * Math.Cos(.Param2)
+                    .y = .y - .Param1 * Math.Sin(.Param2)
+                Case 4          '上か下から自機の高さまで来て、撃ってから左へ突進
+                    If .ActionFlag = 0 Then
+                        .y = .y + .Param2
+                        If (.y - Tool.MY_Renamed) * Math.Sign(.Param2) >= 0 Or .y < 10 Or .y > 140 Then
+                            .ActionFlag = 1
+                            Nerau(k, Sp)
+                        End If
+                    Else
+                        .x = .x - .Param1
+                    End If
+                Case 5          '左へ進みつつ、自機より右にいる間は高さを合わせる
+                    .x = .x - .Param1
+                    If .x > Tool.MX And Math.Abs(Tool.MY_Renamed - .y) > .Param2 Then .y = .y + .Param2 * Math.Sign(Tool.MY_Renamed - .y)
+                Case 6          '膨らんだ弧で (x - 水平の幅, 垂直の幅) へ来て、留まって撃ち、左へ去る
+                    Select Case .ActionFlag
+                        Case 0
+                            R = .FlagTim / 80
+                            .x = .Param1 - .Param3 * R - .Param5 * Math.Sin(R * 3.1415926535)
+                            .y = .Param2 + (.Param4 - .Param2) * R
+                            If .FlagTim >= 80 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1
+                            If .FlagTim Mod (50 - N * 3) = 0 Then Nerau(k, Sp, 3, 20)
+                            If .FlagTim >= 200 Then .ActionFlag = 2 : .FlagTim = 0
+                        Case 2
+                            .x = .x - .FlagTim * 0.05
+                    End Select
+                Case 7          '速さが周期 Param2 で変わり、基準高さの周りを回りながら左へ。止まりかけで撃つ
+                    .Param5 = .Param5 + .Param3
+                    .x = .x - .Param1 * (1 + Math.Sin(.Frame * 2 * 3.1415926535 / .Param2))
+                    .y = .Param4 + 20 * Math.Sin(.Param5)
+                    If (.Frame + CInt(.Param2) \ 4) Mod (CInt(.Param2) * 2) = 0 Then Nerau(k, Sp)
+                Case 8          '左端から出て、時間 Param2 で減速して止まり、撃って左へ戻る
+                    If .Frame < .Param2 Then
+                        .x = .x + .Param1 * (1 - .Frame / .Param2)
+                    Else
+                        If .Param3 = 0 Then Nerau(k, Sp, 2 + N \ 3, 12)
+                        .Param3 = .Param3 + 0.04
+                        .x = .x - .Param3
+                    End If
+                Case 9          '上か下の端から斜めに横切り、真ん中の高さで Param4 発の輪、そこから加速
+                    .x = .x - .Param1
+                    .y = .y + .Param3
+                    If .ActionFlag = 0 And Math.Abs(.y - 75) <= Math.Abs(.Param3) Then
+                        .ActionFlag = 1
+                        Wa(k, Sp * 0.7, CInt(.Param4))
+                    End If
+                    If .ActionFlag = 1 Then .Param1 = .Param1 + .Param2
+                Case 10         '砲台: x が Param1 まで来て止まり、Param2 ごとに 3 方向を 4 回、それから去る
+                    Select Case .ActionFlag
+                        Case 0
+                            .x = .x - .Param5
+                            If .x <= .Param1 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1
+                            If .FlagTim Mod CInt(.Param2) = 0 Then Nerau(k, Sp, 3, 15) : .Param3 = .Param3 + 1
+                            If .Param3 >= 4 Then .ActionFlag = 2
+                        Case 2
+                            .x = .x - .Param5 * 2
+                    End Select
+                Case 11         '上か下から飛び込んで減速し、Param3 待って撃ち、速さ Param2 で左へ
+                    If .Frame = 1 Then .Param4 = IIf(.y < 75, 1, -1)
+                    Select Case .ActionFlag
+                        Case 0
+                            .y = .y + .Param1 * .Param4
+                            .Param1 = .Param1 * 0.95
+                            If .Param1 < 0.3 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1
+                            If .FlagTim >= .Param3 Then Nerau(k, Sp) : .ActionFlag = 2
+                        Case 2
+                            .x = .x - .Param2
+                    End Select
+                Case 12         '下を左へ歩き、Param2 待って跳ぶ (跳ぶ速さ Param4、重さ Param3、飛行時間 Param5)。頂点で撃つ
+                    .x = .x - .Param1
+                    If .ActionFlag = 0 Then
+                        .Param2 = .Param2 - 1
+                        If .Param2 <= 0 Then .ActionFlag = 1 : .FlagTim = 0
+                    Else
+                        .y = 142 - (.Param4 * .FlagTim - .Param3 * .FlagTim ^ 2 / 2)
+                        If .FlagTim = CInt(.Param5 / 2) Then Nerau(k, Sp)
+                        If .FlagTim >= .Param5 Then .y = 142 : .ActionFlag = 0 : .Param2 = 20 + Rnd() * 40
+                    End If
+                Case 13         '出た時の自機の位置 (Param1, Param2) を中心に、角度 Param4 から Param3 ずつ
+                    '回って半径を Param5 ずつ縮め、30 まで寄ったらまた広げて去る
+                    If .ActionFlag = 0 Then
+                        R = 150 - .Param5 * .FlagTim
+                        If R <= 30 Then .ActionFlag = 1 : .FlagTim = 0
+                    Else
+                        R = 30 + .Param5 * .FlagTim
+                        If R > 220 Then .Shown = False
+                    End If
+                    A = (.Param4 + .Param3 * .Frame) * Tool.RADIAN
+                    .x = .Param1 + R * Math.Cos(A)
+                    .y = .Param2 + R * Math.Sin(A)
+                    If .ActionFlag = 0 And .FlagTim = CInt(50 / .Param5) Then Nerau(k, Sp)
+                Case 15         '倒せない矢: 一呼吸おいてから速く左へ
+                    If .FlagTim <= 30 Then .x = .x - 0.5 Else .x = .x - .Param1
+                Case 22         '斜めに進み、上下の端で跳ね返るたびに撃つ
+                    .x = .x + .Param1
+                    .y = .y + .Param2
+                    If (.y < 8 And .Param2 < 0) Or (.y > 142 And .Param2 > 0) Then
+                        .Param2 = -.Param2
+                        .Param3 = .Param3 + 1
+                        Nerau(k, Sp)
+                    End If
+                Case 23         '下から昇り、自機の高さで 3 方向に撃って左へ
+                    If .ActionFlag = 0 Then
+                        .y = .y - .Param1
+                        If .y <= Tool.MY_Renamed Or .y < 30 Then .ActionFlag = 1 : Nerau(k, Sp, 3, 20)
+                    Else
+                        .x = .x - .Param1 / 2
+                    End If
+                Case 25         '減速 (Param2) して止まり、扇に撃って右へ戻ってゆく
+                    .x = .x - .Param1
+                    .Param1 = .Param1 - .Param2
+                    If .ActionFlag = 0 And .Param1 <= 0 Then .ActionFlag = 1 : Nerau(k, Sp, 3 + N \ 3, 15)
+                Case 26         '倒せない機雷: 揺れながらゆっくり左へ、時々撃つ (FlagTim はずらしてある)
+                    .x = .x - .Param1
+                    .y = .y + Math.Sin(.Frame * .Param2)
+                    If .FlagTim Mod (100 - N * 5) = 0 Then Nerau(k, Sp)
+                Case 37         '中ボス: 止まって自機の高さを追いながら撃ち、時間が来たら右へ去る
+                    If .Frame = 1 Then .HitShape = 1            'CheckCrash の 37 の当たり
+                    Select Case .ActionFlag
+                        Case 0
+                            .x = .x - 1
+                            If .x <= 210 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1
+                            If Math.Abs(Tool.MY_Renamed - .y) > 0.5 Then .y = .y + 0.5 * Math.Sign(Tool.MY_Renamed - .y)
+                            If .FlagTim Mod (40 - N * 2) = 0 Then Nerau(k, Sp, 3, 12)
+                            If .FlagTim Mod 150 = 75 Then Wa(k, Sp * 0.8, 12 + N)
+                            If .FlagTim >= 1200 Then .ActionFlag = 2
+                        Case 2
+                            .x = .x + 1.5
+                    End Select
+                Case 38         'ゆらゆら左へ、Param2 フレーム目に 3 方向
+                    .x = .x - 0.8 - N / 20
+                    .y = .y + Math.Sin(.Frame / 20)
+                    If .Frame = CInt(.Param2) Then Nerau(k, Sp, 3, 20)
+                Case 39         '自機の高さへ寄りながら左へ、狙って撃つ
+                    .x = .x - 1 - N / 12
+                    If .x > Tool.MX + 30 And Math.Abs(Tool.MY_Renamed - .y) > 0.6 Then .y = .y + 0.6 * Math.Sign(Tool.MY_Renamed - .y)
+                    If .FlagTim Mod (90 - N * 5) = 0 Then Nerau(k, Sp)
+                Case 40         '波打って左へ、5 方向の扇
+                    .x = .x - 0.8 - N / 15
+                    .y = .y + 0.8 * Math.Cos(.Frame / 25)
+                    If .FlagTim Mod (120 - N * 6) = 0 Then Nerau(k, Sp * 0.8, 5, 15)
+                Case 41         '落下系: 上から落ちる (Param1 -1) か下から昇る (+1)。加速し、Param2 の位相で横に揺れる
+                    .y = .y - .Param1 * Math.Min(0.5 + .Frame * 0.03, 3)
+                    .x = .x - 0.5 + 0.5 * Math.Sin((.Frame + .Param2) / 15)
+                    If .Frame = 40 Then Nerau(k, Sp)
+                Case 46         'ラブピ子: Param2 が Param1 まで数える間に二つに割れて (Param3) 口を開け、撃って閉じる
+                    .x = .x - 0.8 - N / 12
+                    .Param2 = .Param2 + 1
+                    If .Param2 < .Param1 Then
+                        .Param3 = .Param4 * 3 * .Param2 / .Param1
+                    Else
+                        If .Param2 = .Param1 Then Nerau(k, Sp, 3, 15)
+                        .Param3 = .Param3 * 0.8
+                        If .Param2 >= .Param1 + 30 Then .Param2 = 0
+                    End If
+            End Select
+            ' 画面の外に出たら消える。出て来る所 (x 256..280, y -8..158) より外に余白をとる。
+            If .EType <> 13 And OutSide(k, 32) Then .Shown = False
+        End With
+    End Sub
+
+    '------------------------------------------------------------------
+    Private Sub EnergyMove(ByVal k As Integer)     'ボスが作る形と弾 (18, 20, 21 は DrawEnemy と CheckCrash の形)
+        Dim A As Single, V As Single
+
+        With Tool.Enemy(k)
+            Select Case .EType
+                Case 18         '縦長のエネルギー: 半分の高さ Param3 が Param4 まで伸びながら速さ Param1 で左へ
+                    If .Param3 < .Param4 Then .Param3 = .Param3 + 1.5
+                    .x = .x - .Param1
+                Case 20         '回る線: 半分の長さ Param3 が Param5 まで伸び、角度 Param2 が Param4 ずつ回り、左へ
+                    If .Param3 < .Param5 Then .Param3 = .Param3 + 1
+                    .Param2 = .Param2 + .Param4
+                    .x = .x - .Param1
+                Case 21         '四の形: 角度 Param3 を Param4 ずつ回しながら速さ Param5 で左へ
+                    .Param3 = .Param3 + .Param4
+                    .x = .x - .Param5
+                Case 27         '鱗粉: 横に Param1、縦に Param3 で散り、Param2 で落ちてゆく
+                    .x = .x - .Param1
+                    .y = .y + .Param3
+                    .Param3 = .Param3 + .Param2
+                Case 28         '追尾弾: Param5 フレームの間は Param3 ずつ自機へ曲がる。速さは Param4 まで
+                    If .Frame <= .Param5 Then
+                        A = Tool.Kakudo(.x, .y, Tool.MX, Tool.MY_Renamed) * Tool.RADIAN
+                        .Param1 = .Param1 - .Param3 * Math.Cos(A)
+                        .Param2 = .Param2 - .Param3 * Math.Sin(A)
+                        V = Math.Sqrt(.Param1 ^ 2 + .Param2 ^ 2)
+                        If V > .Param4 Then .Param1 = .Param1 * .Param4 / V : .Param2 = .Param2 * .Param4 / V
+                    End If
+                    .x = .x + .Param1
+                    .y = .y + .Param2
+                Case 29         'エナジー: 64 フレームで育ち、出た点 (Param3, Param4) から自機の方へ速さ Param1
+                    If .Frame = 64 Then .Param2 = Tool.Kakudo(.x, .y, Tool.MX, Tool.MY_Renamed)
+                    If .Frame > 64 Then
+                        V = .Param1 * (.Frame - 64)
+                        .x = .Param3 - V * Math.Cos(.Param2 * Tool.RADIAN)
+                        .y = .Param4 - V * Math.Sin(.Param2 * Tool.RADIAN)
+                    End If
+                Case 30         'ネット: Param3 フレームの間流れて止まり、輪になって弾け、輪が広がり切ると消える
+                    If .Param3 = 0 Then .Param3 = 60
+                    If .Frame < .Param3 Then
+                        .x = .x + .Param1
+                        .y = .y + .Param2
+                        .Param1 = .Param1 * 0.96
+                        .Param2 = .Param2 * 0.96
+                    ElseIf .Frame = .Param3 Then
+                        Wa(k, TamaSp(), 12 + Tool.Nanido)
+                    ElseIf .Frame > .Param3 + 40 Then
+                        .Shown = False
+                    End If
+            End Select
+            If OutSide(k, 64) Then .Shown = False
+        End With
+    End Sub
+
+    '------------------------------------------------------------------
+    Private Sub KodomoMove(ByVal k As Integer)     'ボスの子: Link の親について動き、親と共に消える
+        Dim P As Integer, Q As Integer, Oya As Integer, N As Integer, Sp As Single, A As Single, D As Single
+
+        N = Tool.Nanido
+        Sp = TamaSp()
+        With Tool.Enemy(k)
+            P = CInt(.Link)
+            Select Case .EType
+                Case 14 : Oya = 16
+                Case 17 : Oya = 32
+                Case 19 : Oya = 33
+                Case 24 : Oya = 34
+                Case 36 : Oya = 35
+                Case 47 : Oya = 48
+            End Select
+            ' 親がもういない、別のものになった (倒れて爆発 42 など)、または自爆を始めたら、子は爆発して消える
+            If Not Tool.Enemy(P).Shown Or Tool.Enemy(P).EType <> Oya Or Tool.Enemy(P).ActionFlag = IIf(Oya = 32, -5, -1) Then
+                Call Bakuhatsu(k)
+                Exit Sub
+            End If
+            Select Case .EType
+                Case 14         'アローハウルの周りを番号 Param2 の位置から向き Param3 に回る盾。順に自機を狙う
+                    A = (.Param2 * 72 + .Param3 * Tool.Enemy(P).Frame * .Param1 / 4) * Tool.RADIAN
+                    .x = Tool.Enemy(P).x + 30 * Math.Cos(A)
+                    .y = Tool.Enemy(P).y + 30 * Math.Sin(A)
+                    If Tool.Enemy(P).ActionFlag = 1 And (Tool.Enemy(P).FlagTim + CInt(.Param2) * 7) Mod CInt(Tool.Enemy(P).Param2) = 0 Then Nerau(k, Sp)
+                Case 17         '円ボスの周りを 120 度ずつ回り、時計 Param5 が Param3 になるたび Param4 度開きの 3 方向
+                    A = (.Param2 + Tool.Enemy(P).Frame * .Param1 / 8) * Tool.RADIAN
+                    .x = Tool.Enemy(P).x + 52 * Math.Cos(A)
+                    .y = Tool.Enemy(P).y + 52 * Math.Sin(A)
+                    If Tool.Enemy(P).ActionFlag > 0 Then
+                        .Param5 = .Param5 + 1
+                        If .Param5 >= .Param3 Then .Param5 = 0 : Nerau(k, Sp, 3, .Param4)
+                    End If
+                Case 19         '蝶の羽: 上 (LinkFlag 0) と下。二枚目は一枚目 (Param5) を映す。舞う間は鱗粉 (27) を撒く
+                    Q = CInt(.Param5)
+                    If .LinkFlag = 1 And Tool.Enemy(Q).Shown And Tool.Enemy(Q).EType = 19 Then
+                        .x = Tool.Enemy(Q).x
+                        .y = 2 * Tool.Enemy(P).y - Tool.Enemy(Q).y
+                    Else
+                        .x = Tool.Enemy(P).x + 6
+                        .y = Tool.Enemy(P).y - 22 - 10 * Math.Abs(Math.Sin(Tool.Enemy(P).Frame / 8))
+                        If .LinkFlag = 1 Then .y = 2 * Tool.Enemy(P).y - .y
+                    End If
+                    If Tool.Enemy(P).ActionFlag = 1 And .FlagTim Mod (20 - N) = 0 Then Teki(27, .x, .y)
+                Case 24         '蛇の胴: 右へ流されながら、鎖の前 (Param5) から 12 ドット以内につく。二コマで動く
+                    If (.Frame \ 15) Mod 2 = 0 Then Tool.SetPoint(24, 16, 0, 8, 8) Else Tool.SetPoint(24, 32, 96, 8, 8)
+                    Q = CInt(.Param5)
+                    .x = .x + 0.8
+                    D = Math.Sqrt((Tool.Enemy(Q).x - .x) ^ 2 + (Tool.Enemy(Q).y - .y) ^ 2)
+                    If D > 12 Then
+                        .x = Tool.Enemy(Q).x + (.x - Tool.Enemy(Q).x) * 12 / D
+                        .y = Tool.Enemy(Q).y + (.y - Tool.Enemy(Q).y) * 12 / D
+                    End If
+                    ' 親の攻撃 2 の間、四つの組 (LinkFlag \ 10) が 60 フレームずつ順に、組の向き Param2 を回しながら撃つ
+                    If Tool.Enemy(P).ActionFlag = 2 And (Tool.Enemy(P).FlagTim \ 60) Mod 4 = .LinkFlag \ 10 And .FlagTim Mod 15 = 0 Then
+                        Tool.Shoot(.x, .y, .Param1 * 0.6, .Param2 + Tool.Enemy(P).FlagTim * 2)
+                    End If
+                Case 36         '最後のボスが放つ子機: 流れて止まり、狙って撃ち、300 フレームで消える
+                    .x = .x + .Param1
+                    .y = .y + .Param2
+                    .Param1 = .Param1 * 0.97
+                    .Param2 = .Param2 * 0.97
+                    If .Frame > 40 And .Frame Mod (40 - N * 2) = 0 Then Nerau(k, Sp)
+                    If .Frame >= 300 Then Call Bakuhatsu(k)
+                Case 47         '掃除機の腕: 上 (Param1 0) と下で振れる。攻撃 1 は交互に 3 方向、吸い込みの間は真っ直ぐ連射
+                    .x = Tool.Enemy(P).x - 8 + 6 * Math.Sin(Tool.Enemy(P).Frame / 10)
+                    .y = Tool.Enemy(P).y + (2 * .Param1 - 1) * (34 + 8 * Math.Sin(Tool.Enemy(P).Frame / 15))
+                    Select Case Tool.Enemy(P).ActionFlag
+                        Case 1 : If (Tool.Enemy(P).FlagTim + CInt(.Param1) * 30) Mod 60 = 0 Then Nerau(k, Sp, 3, 15)
+                        Case 2 : If .FlagTim Mod 8 = 0 Then Tool.Shoot(.x, .y, Sp * 1.5, 0)
+                    End Select
+            End Select
+        End With
+    End Sub
+
+    '------------------------------------------------------------------
+    ''' <summary>
+    ''' Bosses: the entrance runs BossAnim for frames 1 to 320 and the fight shows the HP bar.
+    ''' While any boss is shown the stage clock Tim waits (TimStop). Death's first call puts a boss
+    ''' into self-destruct (ActionFlag -1, -5 for 32); BossDeathAnim then runs each frame until
+    ''' it calls Death again, which turns the boss into explosion 42.
+    ''' </summary>
+    Private Sub BossMove(ByVal k As Integer)       'ボスの動き
+        Dim N As Integer, Sp As Single, A As Single, T0 As Integer, i As Integer, n2 As Integer
+
+        N = Tool.Nanido
+        Sp = TamaSp()
+        With Tool.Enemy(k)
+            Tool.TimStop = True                         'ボス戦の間は出現表の時計を止める
+            If .ActionFlag = IIf(.EType = 32, -5, -1) Then     '自爆中
+                If .EType = 35 Then .OwnerDraw = 2 : .Link = 0 : Tool.SetPoint(35, 0, 128, 40, 40)
+                .y = .y + 0.3
+                Call BossDeathAnim(k)
+                Exit Sub
+            End If
+            If .Frame <= 320 Then
+                Call BossAnim(.Frame)
+                If .EType = 35 And .Frame = 300 Then Call Stools.OpenMidi(7)    '最後のボスの曲
+            Else
+                Call Tool.ShowHP(.HP, .MaxHP, True)
+            End If
+
+            Select Case .EType
+                Case 16         'アローハウル: 五つの盾 (14) を回し、基準生成時間 Param3 ごとに矢 (15) を三本
+                    If .ActionFlag = 0 Then
+                        Chikazuku(k, 200, 75, 1)
+                        If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0
+                    Else
+                        Chikazuku(k, 200, 75 + 40 * Math.Sin(.FlagTim / 100), 1.5)
+                        If .FlagTim Mod CInt(.Param3) = 0 Then
+                            For i = -1 To 1
+                                Teki(15, .x - 16, .y + i * 24)
+                            Next
+                        End If
+                    End If
+
+                Case 31         '角ボス: 移動状態 Param1 (上下の向き), 位相 Param3, 移動速度 Param4
+                    Select Case .ActionFlag
+                        Case 0      '右から入って来る
+                            Chikazuku(k, 200, 75, 1.5)
+                            If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0 : .Param1 = 1
+                        Case 1      '上下しながら砲身から真っ直ぐ撃ち、時々 3 方向
+                            .y = .y + .Param1 * .Param4 / 2
+                            If (.y < 40 And .Param1 < 0) Or (.y > 110 And .Param1 > 0) Then .Param1 = -.Param1
+                            If .FlagTim Mod (24 - N * 2) = 0 Then Tool.Shoot(.x - 24, .y, Sp * 1.5, 0)
+                            If .FlagTim Mod 60 = 30 Then Nerau(k, Sp, 3, 20)
+                            If .FlagTim >= 360 Then .ActionFlag = 2 : .FlagTim = 0 : .Param3 = 0
+                        Case 2      '自機の高さに合わせ (位相 0)、左へ突進し (1)、戻る (2)
+                            Select Case .Param3
+                                Case 0
+                                    Chikazuku(k, 200, Math.Min(Math.Max(Tool.MY_Renamed, 35), 115), .Param4)
+                                    If .FlagTim >= 60 Then .Param3 = 1
+                                Case 1
+                                    .x = .x - .Param4 * 2
+                                    If .x <= 40 Then .Param3 = 2
+                                Case 2
+                                    Chikazuku(k, 200, 75, .Param4)
+                                    If .x = 200 And .y = 75 Then .ActionFlag = 3 : .FlagTim = 0
+                            End Select
+                        Case 3      '砲身から縦のエネルギー (18) と回る線 (20)
+                            Chikazuku(k, 200, 75 + 40 * Math.Sin(.FlagTim / 40), .Param4)
+                            If .FlagTim Mod (50 - N * 3) = 0 Then
+                                n2 = Teki(18, .x - 24, .y)
+                                If n2 <> -1 Then Tool.Enemy(n2).Param1 = 1.5 + N / 10 : Tool.Enemy(n2).Param4 = 32
+                            End If
+                            If .FlagTim Mod 90 = 45 Then
+                                n2 = Teki(20, .x - 24, .y)
+                                If n2 <> -1 Then Tool.Enemy(n2).Param1 = 1.2 + N / 10 : Tool.Enemy(n2).Param4 = 3 : Tool.Enemy(n2).Param5 = 24
+                            End If
+                            If .FlagTim >= 400 Then .ActionFlag = 1 : .FlagTim = 0
+                    End Select
+
+                Case 32         '円ボス: 三つの子 (17) を回す。輪は |ActionFlag| の濃さで、攻撃ごとに濃くなる
+                    Select Case .ActionFlag
+                        Case -3     '右上から入り、350 から輪が育ち、381 で戦い始める
+                            Chikazuku(k, 190, 75, 1.2)
+                            If .Frame >= 381 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1      '上下に漂って扇に撃つ。子 (Param5 に詰めた番号) が減るほど扇が広い
+                            Chikazuku(k, 190, 75 + 35 * Math.Sin(.FlagTim / 50), 1)
+                            If .FlagTim Mod (70 - N * 4) = 0 Then Nerau(k, Sp, 3 + 2 * (3 - Kodomo32(k)), 12)
+                            If .FlagTim >= 400 Then .ActionFlag = 2 : .FlagTim = 0
+                        Case 2      '周りにエナジー (29) を置く
+                            Chikazuku(k, 190, 75, 0.5)
+                            If .FlagTim Mod (45 - N * 3) = 0 Then Teki(29, .x - 20, .y - 40 + Rnd() * 80)
+                            If .FlagTim >= 360 Then .ActionFlag = 3 : .FlagTim = 0
+                        Case 3      '自機の方へネット (30) を投げる
+                            Chikazuku(k, 190, 75, 0.5)
+                            If .FlagTim Mod 90 = 30 Then
+                                n2 = Teki(30, .x, .y)
+                                If n2 <> -1 Then
+                                    A = Tool.Kakudo(.x, .y, Tool.MX, Tool.MY_Renamed) * Tool.RADIAN
+                                    Tool.Enemy(n2).Param1 = -2.5 * Math.Cos(A)
+                                    Tool.Enemy(n2).Param2 = -2.5 * Math.Sin(A)
+                                    Tool.Enemy(n2).Param3 = 60
+                                End If
+                            End If
+                            If .FlagTim >= 360 Then .ActionFlag = 1 : .FlagTim = 0
+                    End Select
+
+                Case 33         '蝶ボス: 羽 (19) が鱗粉 (27) を撒き、追尾弾 (28) と輪
+                    Select Case .ActionFlag
+                        Case 0
+                            Chikazuku(k, 190, 75, 1.2)
+                            If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0 : .HitType = 0
+                        Case 1      '八の字に舞う
+                            Chikazuku(k, 190 + 30 * Math.Sin(.FlagTim / 60), 75 + 35 * Math.Sin(.FlagTim / 30), 2.5)
+                            If .FlagTim Mod 80 = 40 Then Nerau(k, Sp, 3, 20)
+                            If .FlagTim >= 420 Then .ActionFlag = 2 : .FlagTim = 0
+                        Case 2      '止まって追尾弾を上下に二つずつ
+                            If .FlagTim Mod (100 - N * 5) = 0 Then
+                                For i = -1 To 1 Step 2
+                                    n2 = Teki(28, .x - 10, .y + i * 10)
+                                    If n2 <> -1 Then Tool.Enemy(n2).Param1 = -1 : Tool.Enemy(n2).Param2 = i * 1.5
+                                Next
+                            End If
+                            If .FlagTim >= 300 Then .ActionFlag = 3 : .FlagTim = 0
+                        Case 3      '元の位置へ戻りながら輪
+                            Chikazuku(k, 190, 75, 1.5)
+                            If .FlagTim Mod 40 = 0 Then Wa(k, Sp, 12 + N, .FlagTim * 7)
+                            If .FlagTim >= 240 Then .ActionFlag = 1 : .FlagTim = 0
+                    End Select
+
+                Case 34         '蛇: 頭が泳ぎ、十六の胴 (24) が鎖になって続く
+                    Select Case .ActionFlag
+                        Case 0
+                            .x = .x - 0.4
+                            .y = 75 + 40 * Math.Sin(.Frame / 30)
+                            If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0 : .HitType = 0
+                        Case 1      '大きく泳いで狙う
+                            Chikazuku(k, 180 + 40 * Math.Cos(.FlagTim / 90), 75 + 45 * Math.Sin(.FlagTim / 60), 1.5)
+                            If .FlagTim Mod (50 - N * 3) = 0 Then Nerau(k, Sp, 3, 15)
+                            If .FlagTim >= 480 Then .ActionFlag = 2 : .FlagTim = 0
+                        Case 2      'ゆっくり漂い、胴の組が順に撃つ (KodomoMove)
+                            Chikazuku(k, 190, 75 + 30 * Math.Sin(.FlagTim / 40), 1)
+                            If .FlagTim >= 240 Then .ActionFlag = 3 : .FlagTim = 0
+                        Case 3      '四の形 (21) を上と下に代わる代わる出す
+                            Chikazuku(k, 200, 75, 1)
+                            If .FlagTim Mod (80 - N * 4) = 0 Then Teki(21, .x, IIf((.FlagTim \ (80 - N * 4)) Mod 2 = 0, 25, 125))
+                            If .FlagTim >= 300 Then .ActionFlag = 1 : .FlagTim = 0
+                    End Select
+
+                Case 35         '最後のボス。Link は揺らぎ (DrawEnemy が一行ずつずらして描く)
+                    T0 = 90 - N * 8
+                    Select Case .ActionFlag
+                        Case 0      '揺らぎが収まりながら入って来る
+                            .OwnerDraw = 1
+                            Chikazuku(k, 200, 75, 1.5)
+                            .Link = 30 * (1 - .Frame / 320)
+                            If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0 : .HitType = 0 : .Link = 0 : .OwnerDraw = 2
+                        Case 1      '上下しながら渦巻き弾と 3 方向
+                            Chikazuku(k, 200, 75 + 40 * Math.Sin(.FlagTim / 60), 1.5)
+                            If .FlagTim Mod (5 - N \ 4) = 0 Then Tool.Shoot(.x - 20, .y, Sp * 0.8, .FlagTim * 11)
+                            If .FlagTim Mod 60 = 0 Then Nerau(k, Sp, 3, 20)
+                            If .FlagTim >= 360 Then .ActionFlag = 7 : .FlagTim = 0
+                        Case 7      'ビーム: T0 まで自機を狙い、狙いの線が 30 フレーム伸び、幅 2 * Param4 のビーム
+                            .OwnerDraw = 2
+                            If .FlagTim = 1 Then .Param4 = -1 : Tool.SetPoint(35, 80, 128, 40, 40)
+                            If .FlagTim <= T0 Then .Param3 = Tool.Kakudo(Tool.MX, Tool.MY_Renamed, .x, .y)
+                            If .FlagTim > T0 + 30 Then
+                                .Param4 = Math.Min(10, Math.Min(.FlagTim - T0 - 30, T0 + 90 - .FlagTim))
+                                Call BeamHit(k)
+                            End If
+                            If .FlagTim >= T0 + 90 Then .ActionFlag = 11 : .FlagTim = 0 : Tool.SetPoint(35, 0, 128, 40, 40)
+                        Case 11     'ワープ: 揺らいで消え (11)、別の所へ (12)、揺らぎが収まって現れ (13)、輪を二つ (14)
+                            .OwnerDraw = 1
+                            .HitType = 1
+                            .Link = .FlagTim * 0.6
+                            If .FlagTim >= 40 Then .ActionFlag = 12
+                        Case 12
+                            .x = 150 + Rnd() * 80
+                            .y = 30 + Rnd() * 90
+                            .ActionFlag = 13 : .FlagTim = 0
+                        Case 13
+                            .Link = 24 - .FlagTim * 0.6
+                            If .FlagTim >= 40 Then .ActionFlag = 14 : .FlagTim = 0 : .Link = 0 : .HitType = 0
+                        Case 14
+                            If .FlagTim = 1 Or .FlagTim = 20 Then Wa(k, Sp, 16 + N, .FlagTim * 0.5)
+                            If .FlagTim >= 40 Then .ActionFlag = 20 : .FlagTim = 0
+                        Case 20     '揺らめきながら子機 (36) を三つ放つ
+                            .Link = 3 * Math.Sin(.FlagTim / 6)
+                            If .FlagTim Mod 30 = 1 And .FlagTim < 90 Then
+                                n2 = Teki(36, .x - 20, .y)
+                                If n2 <> -1 Then
+                                    A = (.FlagTim \ 30 - 1) * 40 * Tool.RADIAN
+                                    Tool.Enemy(n2).Link = k
+                                    Tool.Enemy(n2).Param1 = -3 * Math.Cos(A)
+                                    Tool.Enemy(n2).Param2 = 3 * Math.Sin(A)
+                                End If
+                            End If
+                            If .FlagTim >= 120 Then .ActionFlag = 1 : .FlagTim = 0 : .Link = 0 : .OwnerDraw = 2
+                    End Select
+
+                Case 48         '掃除機: 速度周期 Param1 で上下し、腕 (47) と撃つ。吸い込みの間は自機を引き寄せる
+                    Select Case .ActionFlag
+                        Case 0
+                            Chikazuku(k, 200, 75, 1)
+                            If .Frame >= 320 Then .ActionFlag = 1 : .FlagTim = 0
+                        Case 1, 2
+                            .Param1 = .Param1 + 0.012
+                            .y = 75 + 45 * Math.Sin(.Param1)
+                            If .ActionFlag = 1 Then
+                                If .FlagTim Mod 60 = 0 Then Wa(k, Sp, 10 + N, .FlagTim * 3)
+                                If .FlagTim >= 400 Then .ActionFlag = 2 : .FlagTim = 0
+                            Else
+                                If Tool.ActionFlag = 0 Then
+                                    If Math.Abs(.x - Tool.MX) > 1 Then Tool.MX = Tool.MX + 0.4 * Math.Sign(.x - Tool.MX)
+                                    If Math.Abs(.y - Tool.MY_Renamed) > 1 Then Tool.MY_Renamed = Tool.MY_Renamed + 0.4 * Math.Sign(.y - Tool.MY_Renamed)
+                                End If
+                                If .FlagTim >= 240 Then .ActionFlag = 1 : .FlagTim = 0
+                            End If
+                    End Select
+            End Select
+        End With
+    End Sub
+
+    '------------------------------------------------------------------
+    Private Function TamaSp() As Single             '敵弾の基本の速さ (難易度で上がる)
+        Return 1.2 + Tool.Nanido / 10
+    End Function
+
+    ''' <summary>
+    ''' Fires Way aimed shots from enemy k, Kaku degrees apart around the line to the ship, if the
+    ''' enemy is on screen. Kakudo(enemy, ship) with Shoot's negated cos and sin sends them at the
+    ''' ship.
+    ''' </summary>
+    Private Sub Nerau(ByVal k As Integer, ByVal Sp As Single, Optional ByVal Way As Integer = 1, Optional ByVal Kaku As Single = 15)
+        Dim i As Integer, A As Single
+        With Tool.Enemy(k)
+            If .x < 0 Or .x > 256 Or .y < 0 Or .y > 150 Then Exit Sub
+            A = Tool.Kakudo(.x, .y, Tool.MX, Tool.MY_Renamed)
+            For i = 0 To Way - 1
+                Call Tool.Shoot(.x, .y, Sp, A + (i - (Way - 1) / 2) * Kaku)
+            Next
+        End With
+    End Sub
+
+    ' Num shots in a ring from enemy k, the first Zure degrees off the line to the ship.
+    Private Sub Wa(ByVal k As Integer, ByVal Sp As Single, ByVal Num As Integer, Optional ByVal Zure As Single = 0)
+        Dim i As Integer, A As Single
+        With Tool.Enemy(k)
+            If .x < 0 Or .x > 256 Or .y < 0 Or .y > 150 Then Exit Sub
+            A = Tool.Kakudo(.x, .y, Tool.MX, Tool.MY_Renamed) + Zure
+            For i = 0 To Num - 1
+                Call Tool.Shoot(.x, .y, Sp, A + 360 * i / Num)
+            Next
+        End With
+    End Sub
+
+    ' Moves enemy k toward (TX, TY) by at most Sp, landing exactly on it when near.
+    Private Sub Chikazuku(ByVal k As Integer, ByVal TX As Single, ByVal TY As Single, ByVal Sp As Single)
+        Dim D As Single
+        With Tool.Enemy(k)
+            D = Math.Sqrt((TX - .x) ^ 2 + (TY - .y) ^ 2)
+            If D <= Sp Then
+                .x = TX : .y = TY
+            Else
+                .x = .x + (TX - .x) * Sp / D
+                .y = .y + (TY - .y) * Sp / D
+            End If
+        End With
+    End Sub
+
+    Private Function OutSide(ByVal k As Integer, ByVal M As Single) As Boolean      '画面の外 (余白 M)
+        With Tool.Enemy(k)
+            Return .x < -M Or .x > 256 + M Or .y < -M Or .y > 150 + M
+        End With
+    End Function
+
+    ' A child that goes with its parent turns into explosion 42, without the score Death gives.
+    Private Sub Bakuhatsu(ByVal k As Integer)
+        With Tool.Enemy(k)
+            .EType = 42
+            .HitType = 1
+            .OwnerDraw = 0
+            .ZParam = 0
+            .Frame = 0
+        End With
+    End Sub
+
+    ' Counts the circle boss's children still alive; Teki packed their slots into Param5 in base
+    ' 100.
+    Private Function Kodomo32(ByVal k As Integer) As Integer
+        Dim L As Integer, s As Integer, c As Integer
+        For L = 0 To 2
+            s = CInt((CLng(Tool.Enemy(k).Param5) \ CLng(100 ^ L)) Mod 100)
+            If Tool.Enemy(s).Shown And Tool.Enemy(s).EType = 17 And CInt(Tool.Enemy(s).Link) = k Then c = c + 1
+        Next
+        Return c
+    End Function
+
+    ' The last boss's beam hurts the ship when it lies ahead of the boss along Param3 and within
+    ' Param4 (plus the ship's half height) of the beam's axis.
+    Private Sub BeamHit(ByVal k As Integer)
+        Dim DX As Single, DY As Single, C As Single, S As Single
+        With Tool.Enemy(k)
+            If .Param4 <= 0 Or Tool.Flash > 0 Or Tool.ActionFlag <> 0 Then Exit Sub
+            DX = Tool.MX - .x
+            DY = Tool.MY_Renamed - .y
+            C = Math.Cos(.Param3 * Tool.RADIAN)
+            S = Math.Sin(.Param3 * Tool.RADIAN)
+            If DX * C + DY * S > 0 And Math.Abs(DY * C - DX * S) < .Param4 + 4 Then Call DamageProc(.HitDamage, .HitFlash)
+        End With
     End Sub
     Public Sub BossAnim(ByVal Frame As Integer)
         ' Frame 1 fades the music, frame 300 starts track 6, the window shows until 320, and the
