@@ -1254,15 +1254,13 @@ Module Tool
     End Sub
     ''' <summary>
     ''' The back buffer dc(3) is 256x183 and is scaled by Kakudai. Action 0 shows it inverted while
-    ''' Syou is set. GetHdc locks the Graphics until ReleaseHdc.
+    ''' Syou is set. The picture box's DC comes from GetDC and goes back with ReleaseDC.
     ''' </summary>
     Public Sub RefreshWindow(ByVal Action As Integer)
-        Dim g As System.Drawing.Graphics
         Dim other As Integer
-        Dim hdc As IntPtr
+        Dim hdc As Integer
 
-        g = Win.Picture1.CreateGraphics()
-        hdc = g.GetHdc()
+        hdc = GetDC(Win.Picture1.Handle.ToInt32)
 
         other = dc(3)
         If Action = 0 Then
@@ -1271,7 +1269,7 @@ Module Tool
         Else
             StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, other, 0, 0, 256, 183, SrcCopy)
         End If
-        g.ReleaseHdc()
+        ReleaseDC(Win.Picture1.Handle.ToInt32, hdc)
     End Sub
     ''' <summary>
     ''' x and y are the centre, and W and H are half sizes. The box grows from the centre over the

@@ -130,9 +130,9 @@ Friend Class Win
 		'Help
 		Dim FullPath As String
 		Dim hwnd As Integer = 0
-		Dim lpOperation As String = Nothing
-		Dim lpDirectory As String = Nothing
-		Dim lpParameters As String = Nothing
+		Dim lpOperation As String = ""
+		Dim lpDirectory As String = ""
+		Dim lpParameters As String = ""
 		Dim nShowCmd As Integer = 0
 
 		'ヘルプファイルのフルパス取得

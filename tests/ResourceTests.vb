@@ -1,10 +1,10 @@
 Public Class ResourceTests
     <Fact>
     Public Sub ArtHasTheSizesTheCodeReads()
-        Assert.Equal(New Drawing.Size(256, 168), My.Resources.chara.Size)
-        Assert.Equal(New Drawing.Size(256, 168), My.Resources.charam.Size)
-        Assert.Equal(New Drawing.Size(80, 48), My.Resources.font.Size)
-        Assert.Equal(New Drawing.Size(150, 75), My.Resources.back.Size)
+        Assert.Equal(New Drawing.Size(256, 168), Global.mwar.My.Resources.chara.Size)
+        Assert.Equal(New Drawing.Size(256, 168), Global.mwar.My.Resources.charam.Size)
+        Assert.Equal(New Drawing.Size(80, 48), Global.mwar.My.Resources.font.Size)
+        Assert.Equal(New Drawing.Size(150, 75), Global.mwar.My.Resources.back.Size)
         For Each n In {11, 12, 13, 14, 15, 16, 21, 22, 23, 24, 25, 26, 31, 32, 33, 34, 35, 36, 37, 38, 41, 42, 43}
             Assert.NotNull(Tool.LoadMyResData(n))
         Next

@@ -17,7 +17,7 @@ Module TestGame
                 IO.File.Delete(IO.Path.Combine(ExeFolder, f))
             Next
             Tool.PlayStage = 0
-            Win.Show()
+            Global.mwar.My.MyProject.Forms.Win.Show()
             Tool.timeBeginPeriod(1)
             Tool.Dainyu()
             Tool.InitGraphic()
