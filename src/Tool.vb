@@ -523,9 +523,9 @@ Module Tool
                 sy = sy * 2
             End If
 
-            ' Code 110, lowercase n, starts a new line RetPixel*YTimes pixels lower, back at the
-            ' original x.
-            If t = 110 Then
+            ' Code 10, vbLf, starts a new line RetPixel*YTimes pixels lower, back at the original
+            ' x.
+            If t = 10 Then
                 tx = CInt(x) : ty = CInt(ty + RetPixel * YTimes)
             Else
                 ' Spr ORs the glyph onto what is already there. Otherwise the whole cell, black

@@ -16,6 +16,23 @@ Public Class PlatformTests
     End Sub
 
     <Fact>
+    Public Sub StageViewerTablePutsItsSecondRowBelowTheFirst()
+        TestGame.Start()
+        Tool.ActionFlag = 5
+        Tool.PKD = False : Tool.KeyD = True
+        Scene.EnemyViewer()
+        Tool.PKD = True : Tool.KeyD = False : Tool.PKS = False : Tool.KeyS = True
+        Scene.EnemyViewer()
+        Tool.PKS = True : Tool.KeyS = False
+        Scene.EnemyViewer()
+        Assert.Equal(White, Tool.GetPixel(Tool.TDc, 72, 67))
+        Assert.Equal(White, Tool.GetPixel(Tool.TDc, 72, 77))
+        Tool.PKS = False : Tool.KeyS = True
+        Scene.EnemyViewer()
+        Tool.ActionFlag = 0
+    End Sub
+
+    <Fact>
     Public Sub IniSettingSurvivesANewRead()
         TestGame.Start()
         GTools.WriteIni("Micro War", "Wait", "33")
