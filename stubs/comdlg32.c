@@ -1,6 +1,7 @@
 /* Stand-in for Windows' comdlg32.dll, for running mwar under Mono on Linux; not the real library.
  * GetOpenFileNameA as a plain prompt: the dialog's title and filter go to stderr, one path is
- * read from standard input; an empty line or end of input is Cancel. */
+ * read from standard input; an empty line or end of input is Cancel. The path goes back with
+ * '\' between its folders, as the dialog gives it. */
 #include "mwstubs.h"
 #include <stdio.h>
 
@@ -44,7 +45,11 @@ EXPORT int GetOpenFileNameA(OFN *o)
     char *buf = calloc(1, (size_t)o->nMaxFile);
     if (!buf) return 0;
     strncpy(buf, line, (size_t)o->nMaxFile - 1);
-    const char *name = strrchr(buf, '/'), *dot;
+    /* The dialog returns a Windows path: its folders are joined with '\', as the game's GetPath and
+     * TakeAwayPath expect (MONO_IOMAP and mw_path take it back). */
+    for (char *c = buf; *c; c++)
+        if (*c == '/') *c = '\\';
+    const char *name = strrchr(buf, '\\'), *dot;
     name = name ? name + 1 : buf;
     dot = strrchr(name, '.');
     o->nFileOffset = (int16_t)(name - buf);
