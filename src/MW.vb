@@ -1361,9 +1361,9 @@ NEXTTAMA:
                             End Select
                         Case 3      '砲身から縦のエネルギー (18) と回る線 (20)
                             Chikazuku(k, 200, 75 + 40 * Math.Sin(.FlagTim / 40), .Param4)
-                            If .FlagTim Mod (50 - N * 3) = 0 Then
+                            If .FlagTim Mod (60 - N * 3) = 0 Then
                                 n2 = Teki(18, .x - 24, .y)
-                                If n2 <> -1 Then Tool.Enemy(n2).Param1 = 1.5 + N / 10 : Tool.Enemy(n2).Param4 = 32
+                                If n2 <> -1 Then Tool.Enemy(n2).Param1 = 1.5 + N / 10 : Tool.Enemy(n2).Param4 = 24 + N
                             End If
                             If .FlagTim Mod 90 = 45 Then
                                 n2 = Teki(20, .x - 24, .y)
