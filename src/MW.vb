@@ -41,8 +41,10 @@ Module MW
                         ShowEnemy()                         '敵をセット
 
                         ' During game over or stage clear the ship neither moves nor is drawn, but
-                        ' enemies go on moving.
-                        If Tool.ActionFlag = 0 Then Jiki()
+                        ' enemies go on moving. A stage started in this pass (from the title or a
+                        ' stage clear) has FlagTim 0 and no recorded keys yet, so the ship waits
+                        ' for the next frame, as a replay of the stage does.
+                        If Tool.ActionFlag = 0 And Tool.FlagTim > 0 Then Jiki()
                         TekiMove()                          '敵の動き
 
                         If Tool.ActionFlag = 0 Then JikiDraw()               '自機描画
@@ -1267,6 +1269,12 @@ NEXTTAMA:
                 Case 24         '蛇の胴: 右へ流されながら、鎖の前 (Param5) から 12 ドット以内につく。二コマで動く
                     If (.Frame \ 15) Mod 2 = 0 Then Tool.SetPoint(24, 16, 0, 8, 8) Else Tool.SetPoint(24, 32, 96, 8, 8)
                     Q = CInt(.Param5)
+                    ' Teki leaves y as the slot's last enemy had it, so the chain is first laid out
+                    ' straight behind the head, by its place in it (LinkFlag is group * 10 + index).
+                    If .Frame = 1 Then
+                        .x = Tool.Enemy(P).x + 12 * ((.LinkFlag \ 10) * 4 + .LinkFlag Mod 10 + 1)
+                        .y = Tool.Enemy(P).y
+                    End If
                     .x = .x + 0.8
                     D = Math.Sqrt((Tool.Enemy(Q).x - .x) ^ 2 + (Tool.Enemy(Q).y - .y) ^ 2)
                     If D > 12 Then
@@ -1308,7 +1316,10 @@ NEXTTAMA:
         N = Tool.Nanido
         Sp = TamaSp()
         With Tool.Enemy(k)
-            Tool.TimStop = True                         'ボス戦の間は出現表の時計を止める
+            ' ボス戦の間は出現表の時計を止める。CustomTimer reads it on the next frame, so it is not set
+            ' once the ship is down: a continue's InitStage would otherwise start the new try with Tim
+            ' held, unlike the replay of that try.
+            If Tool.ActionFlag = 0 Then Tool.TimStop = True
             If .ActionFlag = IIf(.EType = 32, -5, -1) Then     '自爆中
                 If .EType = 35 Then .OwnerDraw = 2 : .Link = 0 : Tool.SetPoint(35, 0, 128, 40, 40)
                 .y = .y + 0.3
