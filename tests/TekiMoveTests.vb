@@ -88,13 +88,13 @@ Public Class TekiMoveTests
         Assert.Empty(Slots(47))
     End Sub
 
-    ' A replay recorded through KeyBufferProc in live play, played back from its seed the way the
-    ' attract demo plays one (which ends after the recording's last frame), gives the same score.
+    ' A replay recorded through KeyBufferProc in live play, started from the title, and played back
+    ' from its seed the way the attract demo plays one (which ends after the recording's last
+    ' frame) gives the same score.
     <Fact>
     Public Sub ReplayPlaysBackTheSameScore()
         TestGame.Start()
-        Tool.PlayStage = 1 : Tool.ReadStage()
-        TestGame.RunMainLoop(Function() Tool.FlagTim >= 1500, "space")
+        TestGame.RunMainLoop(Function() Tool.PlayStage = 1 AndAlso Tool.FlagTim >= 1500, "space")
         Assert.Equal(0, Tool.ActionFlag)
         Assert.Equal(Tool.FlagTim, Tool.Replay(1).Length)
         Dim Score = Tool.Des, Life = Tool.HP

@@ -33,13 +33,14 @@ Module TestGame
     ' MainLoop's DoEvents serves: the tick hides Win, and MainLoop returns at its next pass. Inter
     ' 0 lets CustomTimer run the frames flat out, with the joystick off and the pointer on the
     ' window, whose focus InputProc needs (a bare X server gives it to the window under the
-    ' pointer). Keys are X key names held through xdotool meanwhile. Gives up after Seconds.
+    ' pointer). Keys are X key names held through xdotool meanwhile, pressed afresh (button 1
+    ' counts as up before the run). Gives up after Seconds.
     Public Sub RunMainLoop(ByVal Done As Func(Of Boolean), Optional ByVal Keys As String = "", Optional ByVal Seconds As Integer = 60)
         Dim W = Global.mwar.My.MyProject.Forms.Win
         Dim T As New System.Windows.Forms.Timer With {.Interval = 1}
         Dim Clock = Diagnostics.Stopwatch.StartNew()
         AddHandler T.Tick, Sub() If Done() OrElse Clock.Elapsed.TotalSeconds > Seconds Then W.Hide()
-        Tool.Inter = 0 : GTools.CanJoy = 0 : Tool.NStop = False
+        Tool.Inter = 0 : GTools.CanJoy = 0 : Tool.NStop = False : Tool.KeyS = False
         W.Show()
         Xdo("mousemove --window " & W.Handle.ToString() & " 100 100")
         If Keys <> "" Then Xdo("keydown " & Keys)
