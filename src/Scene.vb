@@ -130,9 +130,201 @@ Module Scene
     End Sub
 
 
+    ''' <summary>
+    ''' Runs every frame while ActionFlag is 6. AFlag steps through the ending: 0 the flying texts,
+    ''' 1 the result, 2 the name entry, taken only when the run ranks, 3 the question whether to
+    ''' save the replay, which leaves for the title. FlagTim restarts at 0 on each step.
+    ''' </summary>
     Sub Ending()
-        If FlagTim = 1 Then OpenMidi(8)
+        Dim i As Integer
+        Dim Score As Integer
+        Dim Ratio As Double
+        Dim s As String
+        Dim SScore As Integer
+        Dim SRatio As Single
+        Dim SName As String = ""
+        Dim Keys As String
+
+        ' The score as DrawMisc counts it, Cont plus Destroyed and Damaged, and the ratio as
+        ' StageClear counts it, over every stage before PlayStage, which StageClear has moved past
+        ' the last stage played. Enemy1 counts the enemies that appeared and Enemy2 those
+        ' destroyed; an empty count is treated as 1, so 150 of 200 gives 75.
+        Score = Cont : Enemy1 = 0 : Enemy2 = 0
+        For i = 0 To PlayStage - 1
+            Score = Score + Destroyed(i) + Damaged(i)
+            Enemy1 = Enemy1 + AppEnemy(i)
+            Enemy2 = Enemy2 + DestEnemy(i)
+        Next
+        Ratio = 100 * Enemy2 / IIf(Enemy1 = 0, 1, Enemy1)
+
+        ' _MIDIEno holds the name of the tune, as the music player names it, from the first frame
+        ' until the title, so the tune starts and the places are found once per ending. BPos and
+        ' BStage are the places the run takes in HiScore and DestRatio for Nan, 5 when out of the
+        ' five; a tie goes below the entry already there.
+        If _MIDIEno <> "ENDING" Then
+            _MIDIEno = "ENDING"
+            OpenMidi(8)
+            AFlag = 0
+            BPos = 5 : BStage = 5
+            For i = 4 To 0 Step -1
+                If Score > HiScore(Nan, i) Then BPos = i
+                If Ratio > DestRatio(Nan, i) Then BStage = i
+            Next
+            KeyBoardKey = "" : APosKey = 0 : AKeyBoard = 0 : YesOrNo = False
+        End If
+
         DrawTitle()
+
+        Select Case AFlag
+            Case 0
+                ' Each line holds until 300, and the last character of the longest leaves by 430.
+                AMessage = "CONGRATULATIONS!"
+                DrawEndingString(AMessage, 0, 40, 2, 20, 300)
+                AMessage = IIf(PS = 5, "SPECIAL STAGE CLEAR", "ALL STAGES CLEAR")
+                DrawEndingString(AMessage, 0, 80, 1, 80, 300)
+                AMessage = "THANK YOU FOR PLAYING"
+                DrawEndingString(AMessage, 0, 110, 1, 140, 300)
+                If FlagTim >= 440 Then
+                    AFlag = 1 : FlagTim = 0
+                End If
+
+            Case 1
+                ' A StartTim equal to FlagTim keeps the text from leaving.
+                AMessage = "- RESULT -"
+                DrawEndingString(AMessage, 0, 15, 2, 10, FlagTim)
+                AMessage = Choose(Nan + 1, "- NORMAL -", "- HARD -", "- EXPERT -")
+                DrawEndingString(AMessage, 0, 40, 2, 30, FlagTim)
+                AMessage = "SCORE " & Right("      " & Score, 7)
+                DrawEndingString(AMessage, 0, 75, 2, 50, FlagTim)
+                AMessage = "RATIO " & String.Format("{0:00.0}%", Ratio)
+                DrawEndingString(AMessage, 0, 100, 2, 70, FlagTim)
+
+                If FlagTim > 150 Then
+                    If FlagTim \ 10 Mod 2 = 0 Then
+                        DrawText("PUSH BUTTON1", 80, 150, True, 1, 1, 10)
+                    End If
+                    If KeyS And PKS = False Then
+                        If BPos < 5 Or BStage < 5 Then AFlag = 2 Else AFlag = 3
+                        FlagTim = 0
+                    End If
+                End If
+
+            Case 2
+                ' Keys 0 to 37 are letters and marks, 38 is DEL and 39 END, ten to a row.
+                ' AKeyBoard is the key under the cursor, APosKey the place of the next letter in
+                ' KeyBoardKey.
+                Keys = "ABCDEFGHIJKLMNOPQRSTUVWXYZ.-!?+*=#/():"
+                If KeyL And PKL = False Then AKeyBoard -= 1 : PlayResSound(4)
+                If KeyR And PKR = False Then AKeyBoard += 1 : PlayResSound(4)
+                If KeyU And PKU = False Then AKeyBoard -= 10 : PlayResSound(4)
+                If KeyD And PKD = False Then AKeyBoard += 10 : PlayResSound(4)
+                If AKeyBoard < 0 Then AKeyBoard += 40
+                If AKeyBoard > 39 Then AKeyBoard -= 40
+
+                If KeyS And PKS = False Then
+                    If AKeyBoard < 38 And APosKey < 3 Then
+                        KeyBoardKey = KeyBoardKey & Mid(Keys, AKeyBoard + 1, 1)
+                        APosKey += 1
+                    ElseIf AKeyBoard = 38 And APosKey > 0 Then
+                        APosKey -= 1
+                        KeyBoardKey = Left(KeyBoardKey, APosKey)
+                    ElseIf AKeyBoard = 39 Then
+                        If KeyBoardKey = "" Then KeyBoardKey = "---"
+                        ' The entry takes its place and the lower ones move down; the fifth
+                        ' falls out.
+                        If BPos < 5 Then
+                            For i = 4 To BPos + 1 Step -1
+                                HiScore(Nan, i) = HiScore(Nan, i - 1)
+                                HiScoreName(Nan, i) = HiScoreName(Nan, i - 1)
+                            Next
+                            HiScore(Nan, BPos) = Score
+                            HiScoreName(Nan, BPos) = KeyBoardKey
+                        End If
+                        If BStage < 5 Then
+                            For i = 4 To BStage + 1 Step -1
+                                DestRatio(Nan, i) = DestRatio(Nan, i - 1)
+                                DestRatioName(Nan, i) = DestRatioName(Nan, i - 1)
+                            Next
+                            DestRatio(Nan, BStage) = Ratio
+                            DestRatioName(Nan, BStage) = KeyBoardKey
+                        End If
+                        ' Written under the keys Win_Load reads, the ratio in tenths.
+                        For i = 0 To 4
+                            WriteIni("Micro War", "HiScoreP" & Nan & i, CStr(HiScore(Nan, i)))
+                            WriteIni("Micro War", "HiScoreN" & Nan & i, HiScoreName(Nan, i))
+                            WriteIni("Micro War", "DestRatioP" & Nan & i, CStr(CInt(DestRatio(Nan, i) * 10)))
+                            WriteIni("Micro War", "DestRatioN" & Nan & i, DestRatioName(Nan, i))
+                        Next
+                        AFlag = 3 : FlagTim = 0
+                    End If
+                End If
+                If KeyC And PKC = False And APosKey > 0 Then
+                    APosKey -= 1
+                    KeyBoardKey = Left(KeyBoardKey, APosKey)
+                End If
+
+                AMessage = "ENTER YOUR NAME"
+                DrawEndingString(AMessage, 0, 8, 2, 10, FlagTim)
+                s = "SCORE " & Score & String.Format("  RATIO {0:00.0}%", Ratio)
+                DrawText(s, (256 - Len(s) * 8) / 2, 32, True, 1, 1, 10)
+                DrawWindow(128, 104, 124, 44, 10, Math.Min(FlagTim, 10), 100, 1)
+                ' The slot for the next letter blinks.
+                For i = 0 To 2
+                    If i < APosKey Then
+                        DrawText(Mid(KeyBoardKey, i + 1, 1), 104 + i * 16, 66, True, 2, 2, 10)
+                    ElseIf i > APosKey Or FlagTim \ 10 Mod 2 = 0 Then
+                        DrawText("-", 104 + i * 16, 66, True, 2, 2, 10)
+                    End If
+                Next
+                For AForCount = 0 To 39
+                    If AForCount < 38 Then
+                        DrawText(Mid(Keys, AForCount + 1, 1), 16 + (AForCount Mod 10) * 24, 90 + (AForCount \ 10) * 14, True, 1, 1, 10)
+                    Else
+                        DrawText(IIf(AForCount = 38, "DEL", "END"), 8 + (AForCount Mod 10) * 24, 90 + (AForCount \ 10) * 14, True, 1, 1, 10)
+                    End If
+                Next
+                SetBrush(0)
+                Rectangle(TDc, 6 + (AKeyBoard Mod 10) * 24, 87 + (AKeyBoard \ 10) * 14, 34 + (AKeyBoard Mod 10) * 24, 101 + (AKeyBoard \ 10) * 14)
+
+            Case 3
+                ' The replay already saved for this difficulty, or replay4.dat for the special
+                ' stage, is read once; AMessage stays empty when there is none.
+                If FlagTim <= 1 Then
+                    AMessage = ""
+                    If PS = 5 Then i = 4 Else i = Nan + 1
+                    If Dir(AddPath(My.Application.Info.DirectoryPath) & "replay" & CStr(i) & ".dat") <> "" Then
+                        If LoadReplayHeader(i, SScore, SRatio, SName) Then
+                            AMessage = SName & " " & Right("      " & SScore, 7) & String.Format(" {0:00.0}%", SRatio)
+                        End If
+                    End If
+                End If
+
+                If (KeyL And PKL = False) Or (KeyR And PKR = False) Then
+                    YesOrNo = Not YesOrNo
+                    PlayResSound(4)
+                End If
+
+                s = "SAVE REPLAY?"
+                DrawEndingString(s, 0, 30, 2, 10, FlagTim)
+                If AMessage <> "" Then
+                    DrawText("SAVED - " & AMessage, 28, 60, True, 1, 1, 10)
+                End If
+                DrawWindow(128, 105, 80, 16, 10, Math.Min(FlagTim, 10), 100, 1)
+                DrawText("YES", 76, 98, True, 2, 2, 10)
+                DrawText("NO", 156, 98, True, 2, 2, 10)
+                i = IIf(YesOrNo, 56, 136)
+                BitBlt(TDc, i, 102, 16, 8, dc(1), 0, 0, &H8800C6)
+                BitBlt(TDc, i, 102, 16, 8, dc(0), 0, 0, &HEE0086)
+
+                If KeyS And PKS = False Then
+                    If YesOrNo Then SaveReplayFile(IIf(KeyBoardKey = "", "---", KeyBoardKey))
+                    CreateOmakeFile()
+                    _MIDIEno = ""
+                    AFlag = 0
+                    ResetProc()
+                End If
+        End Select
+
         RefreshWindow(1)
     End Sub
 
