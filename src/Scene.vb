@@ -257,8 +257,7 @@ Module Scene
                         Next
                         AFlag = 3 : FlagTim = 0
                     End If
-                End If
-                If KeyC And PKC = False And APosKey > 0 Then
+                ElseIf KeyC And PKC = False And APosKey > 0 Then
                     APosKey -= 1
                     KeyBoardKey = Left(KeyBoardKey, APosKey)
                 End If
