@@ -143,7 +143,7 @@ Module Scene
         Dim SScore As Integer
         Dim SRatio As Single
         Dim SName As String = ""
-        Dim Keys As String
+        Dim KeyChars As String
 
         ' The score as DrawMisc counts it, Cont plus Destroyed and Damaged, and the ratio as
         ' StageClear counts it, over every stage before PlayStage, which StageClear has moved past
@@ -213,7 +213,7 @@ Module Scene
                 ' Keys 0 to 37 are letters and marks, 38 is DEL and 39 END, ten to a row.
                 ' AKeyBoard is the key under the cursor, APosKey the place of the next letter in
                 ' KeyBoardKey.
-                Keys = "ABCDEFGHIJKLMNOPQRSTUVWXYZ.-!?+*=#/():"
+                KeyChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZ.-!?+*=#/():"
                 If KeyL And PKL = False Then AKeyBoard -= 1 : PlayResSound(4)
                 If KeyR And PKR = False Then AKeyBoard += 1 : PlayResSound(4)
                 If KeyU And PKU = False Then AKeyBoard -= 10 : PlayResSound(4)
@@ -223,7 +223,7 @@ Module Scene
 
                 If KeyS And PKS = False Then
                     If AKeyBoard < 38 And APosKey < 3 Then
-                        KeyBoardKey = KeyBoardKey & Mid(Keys, AKeyBoard + 1, 1)
+                        KeyBoardKey = KeyBoardKey & Mid(KeyChars, AKeyBoard + 1, 1)
                         APosKey += 1
                     ElseIf AKeyBoard = 38 And APosKey > 0 Then
                         APosKey -= 1
@@ -277,7 +277,7 @@ Module Scene
                 Next
                 For AForCount = 0 To 39
                     If AForCount < 38 Then
-                        DrawText(Mid(Keys, AForCount + 1, 1), 16 + (AForCount Mod 10) * 24, 90 + (AForCount \ 10) * 14, True, 1, 1, 10)
+                        DrawText(Mid(KeyChars, AForCount + 1, 1), 16 + (AForCount Mod 10) * 24, 90 + (AForCount \ 10) * 14, True, 1, 1, 10)
                     Else
                         DrawText(IIf(AForCount = 38, "DEL", "END"), 8 + (AForCount Mod 10) * 24, 90 + (AForCount \ 10) * 14, True, 1, 1, 10)
                     End If
