@@ -157,12 +157,11 @@ Module Scene
         Next
         Ratio = 100 * Enemy2 / IIf(Enemy1 = 0, 1, Enemy1)
 
-        ' _MIDIEno holds the name of the tune, as the music player names it, from the first frame
-        ' until the title, so the tune starts and the places are found once per ending. BPos and
-        ' BStage are the places the run takes in HiScore and DestRatio for Nan, 5 when out of the
-        ' five; a tie goes below the entry already there.
-        If _MIDIEno <> "ENDING" Then
-            _MIDIEno = "ENDING"
+        ' The ending comes with a stage's or the boss's tune in PreIndex, and OpenMidi(8) makes it
+        ' 8 until the title (or File > back to the title) clears it, so the tune starts and the
+        ' places are found once per ending. BPos and BStage are the places the run takes in HiScore
+        ' and DestRatio for Nan, 5 when out of the five; a tie goes below the entry already there.
+        If PreIndex <> 8 Then
             OpenMidi(8)
             AFlag = 0
             BPos = 5 : BStage = 5
@@ -318,7 +317,6 @@ Module Scene
                 If KeyS And PKS = False Then
                     If YesOrNo Then SaveReplayFile(IIf(KeyBoardKey = "", "---", KeyBoardKey))
                     CreateOmakeFile()
-                    _MIDIEno = ""
                     AFlag = 0
                     ResetProc()
                 End If

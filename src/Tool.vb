@@ -1648,7 +1648,7 @@ EEND:
             Score = a + b
             FileGet(1, a)
             FileGet(1, b)
-            Ratio = 100 * (a / IIf(b = 0, 1, b))
+            Ratio = 100 * (b / IIf(a = 0, 1, a))
         Else
             ' Score is the sum of Destroyed and Damaged over the five stages.
             Score = 0

@@ -118,12 +118,15 @@ Public Class EndingTests
     <Fact>
     Public Sub TheSpecialStageCountsItsOwnStageAndSavesReplay4()
         IO.File.Delete(ExeFile("replay4.dat"))
-        FinishRun(2000000, 0, 0, True)
+        FinishRun(2000000, 150, 0, True)
         Press("S", "L", "S", "R", "S")
 
         Assert.Equal("A", Tool.HiScoreName(0, 0))
         Assert.True(IO.File.Exists(ExeFile("replay4.dat")))
         Assert.Equal(1, Tool.LoadReplayFile(4))
+        Dim score As Integer, ratio As Single, name As String = ""
+        Assert.True(Tool.LoadReplayHeader(4, score, ratio, name))
+        Assert.Equal(75.0F, ratio)
     End Sub
 
     <Fact>
