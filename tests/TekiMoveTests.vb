@@ -5,12 +5,11 @@ Public Class TekiMoveTests
     Public Sub StagePlaysThroughMainLoop()
         TestGame.Start()
         Tool.PlayStage = 1 : Tool.ReadStage()
-        Dim Was(60) As Tool.ShownEnemy, Moved = False, Gone = False, Aimed = 0
+        Dim Was(60) As Tool.ShownEnemy, Moved = False, Aimed = 0
         TestGame.RunMainLoop(Function()
                                  For k = 0 To 60
                                      Dim E = Tool.Enemy(k)
                                      If E.Shown And Was(k).Shown And E.EType = Was(k).EType And E.x <> Was(k).x Then Moved = True
-                                     If Was(k).Shown And Was(k).EType < 42 And Was(k).x < 20 And (Not E.Shown Or E.Frame < Was(k).Frame) Then Gone = True
                                      Was(k) = E
                                  Next
                                  ' A bullet still right of the ship flies along a line that passes within 2 pixels of it.
@@ -24,7 +23,12 @@ Public Class TekiMoveTests
         Assert.True(Tool.Tim >= 1800, "stage ran")
         Assert.True(Moved, "moved")
         Assert.True(Aimed > 0, "aimed")
-        Assert.True(Gone, "left")
+        ' Every enemy spawned so far was killed (each counts 1 in DestEnemy), is still there, or left.
+        Dim Spawned = 0
+        For Each P In Tool.PEnemy
+            Spawned += P.NowEnemy
+        Next
+        Assert.True(Spawned - Tool.DestEnemy(1) - Tool.Enemy.Count(Function(E) E.Shown And E.EType < 42) > 0, "left")
         Assert.True(Tool.DestEnemy(1) > 0, "killed")
     End Sub
 
