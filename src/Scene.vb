@@ -317,7 +317,6 @@ Module Scene
                 If KeyS And PKS = False Then
                     If YesOrNo Then SaveReplayFile(IIf(KeyBoardKey = "", "---", KeyBoardKey))
                     CreateOmakeFile()
-                    AFlag = 0
                     ResetProc()
                 End If
         End Select
