@@ -1370,7 +1370,7 @@ Module Tool
         FilePut(1, CInt(ReplayVersion))
         FilePut(1, System.Text.Encoding.ASCII.GetBytes(EntryName))
         FilePut(1, CInt(FNum))
-        If PS = 0 Then
+        If PS <> 5 Then
             For i = 1 To FNum
                 FilePut(1, Destroyed(i))
                 FilePut(1, Damaged(i))

@@ -138,4 +138,25 @@ Public Class EndingTests
         Assert.Equal(0, Tool.ActionFlag)
         Assert.Equal(New Byte() {1, 2, 3}, IO.File.ReadAllBytes(ExeFile("omake.txt")))
     End Sub
+
+    ' A run started from stage 3 (PS 2) saves the five stages' counters under its five slots.
+    <Fact>
+    Public Sub ARunStartedFromALaterStageSavesFiveStagesCounters()
+        TestGame.Start()
+        For j = 1 To 6
+            Tool.Destroyed(j) = 10 * j : Tool.Damaged(j) = 20 * j : Tool.AppEnemy(j) = 30 * j : Tool.DestEnemy(j) = 40 * j
+            If j <= 5 Then Tool.Replay(j) = New Tool.ReplayData With {.Length = 3, .Difficulty = 0, .Seed = j, .KeySet = New Byte() {0, 16, 16, 1}}
+        Next
+        Tool.PS = 2
+        Tool.SaveReplayFile("ABC")
+        For j = 1 To 6
+            Tool.Destroyed(j) = 0 : Tool.Damaged(j) = 0 : Tool.AppEnemy(j) = 0 : Tool.DestEnemy(j) = 0
+        Next
+
+        Assert.Equal(1, Tool.LoadReplayFile(1))
+        For j = 1 To 5
+            Assert.Equal({10 * j, 20 * j, 30 * j, 40 * j}, {Tool.Destroyed(j), Tool.Damaged(j), Tool.AppEnemy(j), Tool.DestEnemy(j)})
+        Next
+        Assert.Equal(5, Tool.Replay(5).Seed)
+    End Sub
 End Class
