@@ -533,12 +533,10 @@ MPJump:
                 Rectangle(TDc, -1, 149, 257, 183)
                 For i = 0 To 15
 
-                    ' Row 9 reads its note state from slot 25 (i+16) instead of slot 9; every
-                    ' other row reads its own index.
                     If i <> 9 Then
                         MTGetPlayInfo(i, mda)
                     Else
-                        MTGetPlayInfo(i + 16, mda)
+                        MTGetPlayInfo(i, mda)
                     End If
                     MTGetNoteBool(mda, mdab)
                     j = mda.bbPB / 4096

@@ -156,12 +156,14 @@ static int parse_smf(const uint8_t *p, size_t len)
     return 1;
 }
 
-/* Reading a song stops the current one; on failure no song is loaded. */
+/* Reading a song stops the current one and starts the new one at tempo 100 % and key 0; on
+ * failure no song is loaded. */
 static int load(const uint8_t *p, size_t len)
 {
     free(M.ev); free(M.tm);
     M.ev = NULL; M.tm = NULL; M.nev = M.cap = M.ntm = 0; M.length = 0;
     M.playing = M.fading = 0; M.pos_us = 0; M.loop_top = -1; M.pass++;
+    M.tempo_pct = 100; M.key = 0;
     M.loaded = p && parse_smf(p, len);
     return M.loaded;
 }

@@ -53,4 +53,28 @@ Public Class PlatformTests
         Stools.StopMidi()
         Assert.Equal(0, Stools.MTIsPlay())
     End Sub
+
+    ' A tune with note 60 sounding on MIDI channel 10 (index 9): with the notes shown (the cursor
+    ' down three lines to NOTE, button 1), its dot is on row 9, at x 120 and y 168.
+    <Fact>
+    Public Sub MusicPlayerShowsChannel10sNotesOnRow9()
+        TestGame.Start()
+        Dim Tune As Byte() = {&H4D, &H54, &H68, &H64, 0, 0, 0, 6, 0, 0, 0, 1, 1, &HE0,
+                              &H4D, &H54, &H72, &H6B, 0, 0, 0, 13,
+                              0, &H99, 60, 100, &H9E, 0, &H89, 60, 0, 0, &HFF, &H2F, 0}
+        Tool.KeyU = False : Tool.KeyL = False : Tool.KeyR = False : Tool.KeyC = False
+        Tool.PKU = False : Tool.PKL = False : Tool.PKR = False : Tool.PKC = False
+        For Each k In {"D", "", "D", "", "D", "", "S", ""}
+            Tool.PKD = Tool.KeyD : Tool.PKS = Tool.KeyS
+            Tool.KeyD = k = "D" : Tool.KeyS = k = "S"
+            Scene.MusicPlayer()
+        Next
+        Stools.MTReadBytes(Tune(0))
+        Stools.MTPlay()
+        Scene.MusicPlayer()
+        Stools.StopMidi()
+
+        Assert.Equal(White, Tool.GetPixel(Tool.TDc, 120, 168))
+        Assert.Equal(0, Tool.GetPixel(Tool.TDc, 120, 166))
+    End Sub
 End Class
