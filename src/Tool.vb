@@ -880,14 +880,12 @@ Module Tool
             KeyS2 = KeyS
 
         End If
-        ' 114 is F3. It is read even when a joystick is in use.
-        top = top Or (GetAsyncKeyState(114) And 32768)
         Dim h As IntPtr
         h = Win.Handle
         ijoy = (h.ToInt32 = GetForegroundWindow)
-        ' Pause toggles on the press edge of F3 or the third joystick button, but only while the
-        ' window has focus. When the window loses focus the game pauses once; the NStop check
-        ' stops it from toggling back on every frame.
+        ' Pause toggles on the press edge of the third joystick button (F3 pauses through the
+        ' menu), but only while the window has focus. When the window loses focus the game
+        ' pauses once; the NStop check stops it from toggling back on every frame.
         If (top And ijoy And Not BefEsk) Or (Not ijoy And Not NStop) Then
             PauseProc()
         End If

@@ -124,9 +124,13 @@ static Window form_handle(Display *d, Window top)
 }
 
 /* The top-level window with the input focus; with focus PointerRoot (as on a bare X server
- * without a window manager) the top-level window under the pointer. */
+ * without a window manager) the top-level window under the pointer. A popup (override-redirect,
+ * such as a menu's drop-down) is never the foreground window on Windows: it answers the last
+ * foreground window. */
 EXPORT int GetForegroundWindow(void)
 {
+    static Window last;
+    XWindowAttributes a;
     Display *d = mw_display();
     Window focus, root, r, p, child, *kids, top = 0;
     int rev, rx, ry, wx, wy;
@@ -144,7 +148,8 @@ EXPORT int GetForegroundWindow(void)
             if (kids) XFree(kids);
         }
     }
-    if (top) top = form_handle(d, top);
+    if (top && XGetWindowAttributes(d, top, &a) && a.override_redirect) top = last;
+    else if (top) top = last = form_handle(d, top);
     if (mw_trap_end()) return 0;
     return (int)top;
 }

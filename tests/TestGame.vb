@@ -54,6 +54,11 @@ Module TestGame
         End Try
     End Sub
 
+    ' Holds Key for 0.15 s, as a person presses it, while MainLoop goes on.
+    Public Sub Press(ByVal Key As String)
+        Diagnostics.Process.Start("xdotool", "keydown " & Key & " sleep 0.15 keyup " & Key)
+    End Sub
+
     Private Sub Xdo(ByVal Args As String)
         Diagnostics.Process.Start("xdotool", Args).WaitForExit()
     End Sub
