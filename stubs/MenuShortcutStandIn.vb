@@ -2,7 +2,9 @@
 ' in only where the build is not for Windows (stubs/stubs.targets). MainLoop runs on DoEvents alone, and
 ' Mono's DoEvents dispatches key messages without handing them to ProcessCmdKey first, so the menu's
 ' shortcut keys (F1, F3 to F8, Ctrl+A, Ctrl+Q) would never reach it. A message filter, which Mono's
-' DoEvents does call, hands each key press to the form's ProcessCmdKey, as Windows does.
+' DoEvents does call, hands each key press to the form's ProcessCmdKey, as Windows does. Once a modal
+' box has closed, Mono sends key presses to no window (HWnd zero), where Windows has made the form
+' active again: those go to the form, its shortcuts first, then its KeyDown.
 Partial Class Win
     Implements IMessageFilter
 
@@ -14,6 +16,9 @@ Partial Class Win
     Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
         ' WM_KEYDOWN and WM_SYSKEYDOWN.
         If m.Msg <> &H100 And m.Msg <> &H104 Then Return False
-        Return ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+        If m.HWnd <> IntPtr.Zero Then Return ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
+        m.HWnd = Handle
+        If Not ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys) Then WndProc(m)
+        Return True
     End Function
 End Class
