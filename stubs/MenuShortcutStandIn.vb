@@ -16,9 +16,10 @@ Partial Class Win
     Private Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
         ' WM_KEYDOWN and WM_SYSKEYDOWN.
         If m.Msg <> &H100 And m.Msg <> &H104 Then Return False
-        If m.HWnd <> IntPtr.Zero Then Return ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys)
-        m.HWnd = Handle
-        If Not ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys) Then WndProc(m)
-        Return True
+        Dim ToNoWindow As Boolean = m.HWnd = IntPtr.Zero
+        If ToNoWindow Then m.HWnd = Handle
+        If ProcessCmdKey(m, CType(m.WParam.ToInt32(), Keys) Or ModifierKeys) Then Return True
+        If ToNoWindow Then WndProc(m)
+        Return ToNoWindow
     End Function
 End Class
