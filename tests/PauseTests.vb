@@ -5,19 +5,19 @@ Public Class PauseTests
     Public Sub F3PausesAndTheNextPressResumes()
         TestGame.Start()
         Tool.PlayStage = 1 : Tool.ReadStage()
-        Dim Stage = 0, PausedAt = -1, HeldAt = -1, Resumed = False
+        Dim Phase = 0, PausedAt = -1, HeldAt = -1, Resumed = False
         Dim Clock = Diagnostics.Stopwatch.StartNew()
         TestGame.RunMainLoop(Function()
-                                 Select Case Stage
+                                 Select Case Phase
                                      Case 0
-                                         If Tool.Tim >= 30 Then TestGame.Press("F3") : Clock.Restart() : Stage = 1
+                                         If Tool.Tim >= 30 Then TestGame.Press("F3") : Clock.Restart() : Phase = 1
                                      Case 1
                                          If Tool.NStop And Clock.Elapsed.TotalSeconds > 1 Then
-                                             PausedAt = Tool.Tim : Clock.Restart() : Stage = 2
+                                             PausedAt = Tool.Tim : Clock.Restart() : Phase = 2
                                          End If
                                      Case 2
                                          If Clock.Elapsed.TotalSeconds > 0.5 Then
-                                             HeldAt = Tool.Tim : TestGame.Press("F3") : Stage = 3
+                                             HeldAt = Tool.Tim : TestGame.Press("F3") : Phase = 3
                                          End If
                                      Case 3
                                          Resumed = Not Tool.NStop And Tool.Tim > HeldAt
