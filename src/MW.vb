@@ -302,7 +302,7 @@ SKIPDRAW:
                                     Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SRCAND)
                                     Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType), &H660046)
 
-                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SRCAND)
+                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), Tool.SRCAND)
                                     Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), &H660046)
 
                                     If .Param2 < .Param1 And .FlagTim Mod 2 = 0 Then Call Tool.Ellipse(Tool.TDc, .x - .Param3, .y - .Param3, .x + .Param3, .y + .Param3)
@@ -562,8 +562,8 @@ SKIPDRAW:
                             End If
                         ElseIf .EType = 46 Then '敵と当たり判定
 
-                            If Math.Abs(.x - Tool.MX) < (Tool.EW(.EType) + 8) / 1.5 And Math.Abs(.y - 4 - .Param3 - Tool.MY_Renamed) < (Tool.EH(.EType) + 4) / 1.5 / 2 And .Shown And ExistTama Then HitFlag = True
-                            If Math.Abs(.x - Tool.MX) < (Tool.EW(.EType) + 8) / 1.5 And Math.Abs(.y + 4 + .Param3 - Tool.MY_Renamed) < (Tool.EH(.EType) + 4) / 1.5 / 2 And .Shown And ExistTama Then HitFlag = True
+                            If Math.Abs(.x - Tool.MX) < (Tool.EW(.EType) + 8) / 1.5 And Math.Abs(.y - 4 - .Param3 - Tool.MY_Renamed) < (Tool.EH(.EType) + 4) / 1.5 / 2 And .Shown Then HitFlag = True
+                            If Math.Abs(.x - Tool.MX) < (Tool.EW(.EType) + 8) / 1.5 And Math.Abs(.y + 4 + .Param3 - Tool.MY_Renamed) < (Tool.EH(.EType) + 4) / 1.5 / 2 And .Shown Then HitFlag = True
 
                         ElseIf .EType = 31 Then '角系と当たり判定
                             If Tool.MX >= .x + 8 And Tool.MX <= .x + 8 + 16 And Math.Abs(Tool.MY_Renamed - .y) <= 32 Then HitFlag = True

@@ -110,6 +110,34 @@ Public Class TekiMoveTests
         Assert.Equal(Life, Tool.HP)
     End Sub
 
+    ' The split enemy (type 46) hurts the ship that touches its upper half with none of the ship's
+    ' shots in flight.
+    <Fact>
+    Public Sub TouchingTheSplitEnemyHurtsTheShip()
+        TestGame.Start()
+        Tool.PlayStage = 5 : Tool.ReadStage()
+        Dim k = MW.Teki(46)
+        Tool.Enemy(k).x = Tool.MX : Tool.Enemy(k).y = Tool.MY_Renamed + 4
+        MW.CheckCrash()
+        Assert.True(Tool.HP < 20, "HP " & Tool.HP)
+    End Sub
+
+    ' The split enemy's lower half is masked by the lower rows of its mask: with those rows white,
+    ' the lower half inverts the white under it, while the upper half paints white.
+    <Fact>
+    Public Sub TheSplitEnemysLowerHalfTakesItsOwnMaskRows()
+        TestGame.Start()
+        Tool.PlayStage = 5 : Tool.ReadStage()
+        Dim k = MW.Teki(46)
+        Tool.Enemy(k).x = 100 : Tool.Enemy(k).y = 80 : Tool.Enemy(k).Param2 = Tool.Enemy(k).Param1
+        Tool.BitBlt(Tool.TDc, 0, 0, 256, 183, 0, 0, 0, Tool.WhiteNess)
+        Tool.BitBlt(Tool.dc(1), Tool.EX(46), Tool.EY(46) + 8, 16, 8, 0, 0, 0, Tool.WhiteNess)
+        MW.DrawEnemy()
+        Tool.BitBlt(Tool.dc(1), Tool.EX(46), Tool.EY(46) + 8, 16, 8, 0, 0, 0, Tool.BlackNess)
+        Assert.Equal(&HFFFFFF, Tool.GetPixel(Tool.TDc, 100, 76))
+        Assert.Equal(0, Tool.GetPixel(Tool.TDc, 100, 84))
+    End Sub
+
     Private Function Slots(ByVal EType As Integer) As Collections.Generic.List(Of Integer)
         Slots = New Collections.Generic.List(Of Integer)
         For k = 0 To 60
