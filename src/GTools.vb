@@ -162,6 +162,7 @@ Private Declare Function BitBlt Lib "gdi32" (ByVal hDestDC As Integer, ByVal x A
 		RB = LoadMyResData(Index)
 		' This always uses file number 1. FileClose() with no argument closes every open file,
 		' including ones opened elsewhere.
+		If Dir(FileName) <> "" Then Kill(FileName)
 		FileOpen(1, FileName, OpenMode.Binary)
 		For Count = 0 To UBound(RB)
 			FilePut(1, RB(Count))
@@ -195,14 +196,14 @@ End Function
 			.hwndOwner = 0&
 			.lpstrInitialDir = DirWork
 			.hInstance = Marshal.GetHINSTANCE(Reflection.Assembly.GetExecutingAssembly.GetModules()(0)).ToInt32
-			.lpstrFilter = "MIDファイル" & vbNullChar & "*.mid"
+			.lpstrFilter = "MIDファイル" & vbNullChar & "*.mid" & vbNullChar
 			.nFilterIndex = 1
 			.lpstrFile = New String(Chr(0), 512)
 			.nMaxFile = 512
 			.lpstrTitle = "画像ファイル名"
 			' These are OFN_HIDEREADONLY, OFN_FILEMUSTEXIST, OFN_EXPLORER and OFN_LONGNAMES.
 			.Flags = &H4 Or &H1000 Or &H80000 Or &H200000
-			.lpstrDefExt = "*.mid"
+			.lpstrDefExt = "mid"
 			GetOpenFileName(O)
 		End With
 		InitDir = DirWork

@@ -27,6 +27,16 @@ Public Class ResourceTests
         Assert.Equal(4, Tool.Nanido)
     End Sub
 
+    ' A file written from a resource over a longer one holds the resource's bytes alone.
+    <Fact>
+    Public Sub AFileMadeFromAResourceReplacesALongerOne()
+        Dim f = IO.Path.Combine(TestGame.ExeFolder, "fromres.bin")
+        IO.File.WriteAllBytes(f, New Byte(Tool.LoadMyResData(11).Length + 99) {})
+        GTools.MakeFileFromRes(11, f)
+        Assert.Equal(Tool.LoadMyResData(11), IO.File.ReadAllBytes(f))
+        IO.File.Delete(f)
+    End Sub
+
     <Fact>
     Public Sub BuiltInReplaysReadToTheirLengths()
         TestGame.Start()
