@@ -400,7 +400,7 @@ omakeerror:
                             MTReadFile(mstr)
                             MTPlay()
                         End If
-                        CurDir(My.Application.Info.DirectoryPath)
+                        ChDir(My.Application.Info.DirectoryPath)
                     End If
 
 

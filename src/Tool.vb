@@ -260,6 +260,7 @@ Module Tool
         GetCompatibleImage(3, 900, 600)
         GetCompatibleImage(4, 900, 600)
         GetCompatibleImage(5, My.Resources.back, 1)
+        TDc = dc(3)
         BitBlt(TDc, 0, 0, 25, 18, dc(0), 0, 0, WhiteNess)
         BitBlt(TDc, 0, 0, 256, 183, 0, 0, 0, BlackNess)
         DrawText("INITIALIZED SETTING", 0, 0, False, 1, 1)
@@ -901,7 +902,7 @@ Module Tool
             Eff(i) = 0
         Next
         For i = 0 To 5
-            Eff2(5) = 0
+            Eff2(i) = 0
         Next
         StopMidi()
         OpenMidi(0)
@@ -1434,6 +1435,7 @@ Module Tool
         Return
 ERREND:
         FileClose()
+        MsgBox("リプレイデータを保存できませんでした", MsgBoxStyle.Exclamation, "エラー")
     End Sub
     ''' <summary>
     ''' Returns 1 only after every slot is read, and 0 on any refusal, because EN stays 0 until the

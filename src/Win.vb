@@ -133,7 +133,7 @@ Friend Class Win
 		Dim lpOperation As String = ""
 		Dim lpDirectory As String = ""
 		Dim lpParameters As String = ""
-		Dim nShowCmd As Integer = 0
+		Dim nShowCmd As Integer = 1
 
 		'ヘルプファイルのフルパス取得
 		'(カレントディレクトリのファイルとして指定)
@@ -154,7 +154,7 @@ Friend Class Win
 		' InputBox returns an empty string on Cancel.
 		If StrS = "" Then Exit Sub
 		If Not IsNumeric(StrS) Then Exit Sub
-		Inter = StrS
+		Inter = Cover(Val(StrS), 0, 200)
 		WriteIni("Micro War", "Wait", CStr(Inter))
 	End Sub
 
