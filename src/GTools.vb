@@ -160,9 +160,9 @@ Private Declare Function BitBlt Lib "gdi32" (ByVal hDestDC As Integer, ByVal x A
 		Dim RB() As Byte
 		Dim Count As Integer
 		RB = LoadMyResData(Index)
+		If Dir(FileName) <> "" Then Kill(FileName)
 		' This always uses file number 1. FileClose() with no argument closes every open file,
 		' including ones opened elsewhere.
-		If Dir(FileName) <> "" Then Kill(FileName)
 		FileOpen(1, FileName, OpenMode.Binary)
 		For Count = 0 To UBound(RB)
 			FilePut(1, RB(Count))
