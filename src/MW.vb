@@ -416,7 +416,7 @@ SKIPDRAW:
         Tool.Syou = True
         Tool.HP = Tool.HP - DamagePoint
         Tool.Flash = FlashFrame
-        Call Stools.PlayResSound(1)       'ダメージ
+        Call Stools.PlayResSound(Stools.Crash)       'ダメージ
         If Tool.Mag > 1 Then Tool.Mag = Tool.Mag - 1
     End Sub
 
@@ -514,10 +514,10 @@ SKIPDRAW:
                                         If .HP <= 0 Then
                                             Call Death(k)
                                         Else
-                                            Call Stools.PlayResSound(2)
+                                            Call Stools.PlayResSound(Stools.Damage)
                                         End If
                                     ElseIf .HitType = 2 Then
-                                        Call Stools.PlayResSound(4)
+                                        Call Stools.PlayResSound(Stools.Kin)
                                         Tool.MTama(i).Shown = False
                                     End If
                                 End If
@@ -588,10 +588,10 @@ SKIPDRAW:
                             ' and 2 HP otherwise.
                             If .EType < 30 And Not .EType = 16 Then
                                 .HP = .HP - 5
-                                Call Stools.PlayResSound(1)
+                                Call Stools.PlayResSound(Stools.Crash)
                             Else
                                 .HP = .HP - 2
-                                Call Stools.PlayResSound(1)
+                                Call Stools.PlayResSound(Stools.Crash)
                             End If
                             If .HP <= 0 Then Call Death(k)
                         End If
@@ -648,11 +648,11 @@ NEXTTAMA:
             ' gives 2000.
             Select Case .EType                   '死んだ効果
                 Case 45
-                    Call Stools.PlayResSound(3)
+                    Call Stools.PlayResSound(Stools.GetItem)
 
                     .Shown = False
                 Case Else
-                    Call Stools.PlayResSound(1)
+                    Call Stools.PlayResSound(Stools.Crash)
                     If .DestPoint > 0 Then
                         Tool.Des = Tool.Des + (.DestPoint * 100) * Tool.Mag
                     End If
@@ -1630,15 +1630,15 @@ NEXTTAMA:
             ' which now passes the self-destruct wait.
             If .FlagTim <= 60 Then
                 Teki(42, .x + Rnd() * 100 - 50, .y + Rnd() * 100 - 50)
-                If .FlagTim Mod 4 = 0 Then Call Stools.PlayResSound(1)
+                If .FlagTim Mod 4 = 0 Then Call Stools.PlayResSound(Stools.Crash)
                 Call Tool.SetBrush(0)
                 Call Tool.Ellipse(Tool.TDc, .x - .FlagTim * 5, .y - .FlagTim * 5, .x + .FlagTim * 5, .y + .FlagTim * 5)
             Else
                 For i = 0 To 14
                     Teki(42, .x + Rnd() * 100 - 50, .y + Rnd() * 100 - 50)
                 Next
-                Call Stools.PlayResSound(1)
-                Call Stools.PlayResSound(1)
+                Call Stools.PlayResSound(Stools.Crash)
+                Call Stools.PlayResSound(Stools.Crash)
                 Call Death(EN)
             End If
         End With

@@ -213,10 +213,10 @@ Module Scene
                 ' AKeyBoard is the key under the cursor, APosKey the place of the next letter in
                 ' KeyBoardKey.
                 KeyChars = "ABCDEFGHIJKLMNOPQRSTUVWXYZ.-!?+*=#/():"
-                If KeyL And PKL = False Then AKeyBoard -= 1 : PlayResSound(4)
-                If KeyR And PKR = False Then AKeyBoard += 1 : PlayResSound(4)
-                If KeyU And PKU = False Then AKeyBoard -= 10 : PlayResSound(4)
-                If KeyD And PKD = False Then AKeyBoard += 10 : PlayResSound(4)
+                If KeyL And PKL = False Then AKeyBoard -= 1 : PlayResSound(Kin)
+                If KeyR And PKR = False Then AKeyBoard += 1 : PlayResSound(Kin)
+                If KeyU And PKU = False Then AKeyBoard -= 10 : PlayResSound(Kin)
+                If KeyD And PKD = False Then AKeyBoard += 10 : PlayResSound(Kin)
                 If AKeyBoard < 0 Then AKeyBoard += 40
                 If AKeyBoard > 39 Then AKeyBoard -= 40
 
@@ -299,7 +299,7 @@ Module Scene
 
                 If (KeyL And PKL = False) Or (KeyR And PKR = False) Then
                     YesOrNo = Not YesOrNo
-                    PlayResSound(4)
+                    PlayResSound(Kin)
                 End If
 
                 s = "SAVE REPLAY?"
@@ -565,11 +565,11 @@ MPJump:
             Case 0
                 If KeyU And PKU = False Then
                     ACount -= 1
-                    PlayResSound(4)
+                    PlayResSound(Kin)
                 End If
                 If KeyD And PKD = False Then
                     ACount += 1
-                    PlayResSound(4)
+                    PlayResSound(Kin)
                 End If
                 If ACount < 0 Then ACount = 6
                 If ACount > 6 Then ACount = 0
@@ -630,11 +630,11 @@ MPJump:
             Case 1
                 If KeyU And PKU = False Then
                     APos += 1
-                    PlayResSound(4)
+                    PlayResSound(Kin)
                 End If
                 If KeyD And PKD = False Then
                     APos -= 1
-                    PlayResSound(4)
+                    PlayResSound(Kin)
                 End If
                 If KeyL Then APos -= 1
                 If KeyR Then APos += 1

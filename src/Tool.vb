@@ -204,16 +204,16 @@ Module Tool
     End Sub
     Public Sub InitSound()
         STInit(CInt(Win.Handle.ToInt32), 0)
-        MakeWave(21, 1, 7)
-        MakeWave(22, 2, 10)
-        MakeWave(23, 3, 3)
-        MakeWave(24, 4, 10)
-        MakeWave(25, 5, 20)
-        MakeWave(26, 6, 10)
-        STSetVolume(4, 95)
-        STSetVolume(1, 95)
-        STSetVolume(2, 95)
-        STSetVolume(6, 95)
+        MakeWave(21, Crash, 7)
+        MakeWave(22, Damage, 10)
+        MakeWave(23, GetItem, 3)
+        MakeWave(24, Kin, 10)
+        MakeWave(25, Laser, 20)
+        MakeWave(26, Meter, 10)
+        STSetVolume(Kin, 95)
+        STSetVolume(Crash, 95)
+        STSetVolume(Damage, 95)
+        STSetVolume(Meter, 95)
     End Sub
     Public Function LoadMyResData(ByVal num As Integer) As Byte()
         Dim s As Object
@@ -702,10 +702,10 @@ Module Tool
             ' Any selection resets FlagTim, which also holds off the attract demo that starts
             ' after 600 idle frames.
             If KeyD And Not PKD Then
-                FlagTim = 0 : Nan = Nan - 1 : PlayResSound(4)
+                FlagTim = 0 : Nan = Nan - 1 : PlayResSound(Kin)
             End If
             If KeyU And Not PKU Then
-                FlagTim = 0 : Nan = Nan + 1 : PlayResSound(4)
+                FlagTim = 0 : Nan = Nan + 1 : PlayResSound(Kin)
             End If
             If Nan < 0 Then Nan = 2 Else If Nan > 2 Then Nan = 0
             Select Case Nan
@@ -719,10 +719,10 @@ Module Tool
 
             If MaxDebugLevel >= 2 Then
                 If KeyL And Not PKL Then
-                    FlagTim = 0 : PS = PS - 1 : PlayResSound(4)
+                    FlagTim = 0 : PS = PS - 1 : PlayResSound(Kin)
                 End If
                 If KeyR And Not PKR Then
-                    FlagTim = 0 : PS = PS + 1 : PlayResSound(4)
+                    FlagTim = 0 : PS = PS + 1 : PlayResSound(Kin)
                 End If
                 If MaxDebugLevel = 1 Then
                     If PS < 0 Then PS = 4 Else If PS > 4 Then PS = 0
@@ -1206,11 +1206,11 @@ Module Tool
             BitBlt(TDc, MX - 16 / 2, MY_Renamed - 8 / 2, 16, 8, dc(0), 0, 0, SrcPaint)
         End If
         If FlagTim < 150 And (FlagTim Mod 2 = 0) And Rnd() < 0.2 Then
-            PlayResSound(1)
+            PlayResSound(Crash)
             Teki(42, MX, MY_Renamed)
         End If
         If FlagTim = 150 Then
-            PlayResSound(1)
+            PlayResSound(Crash)
             For i = 0 To 4
                 Teki(42, MX + Rnd() * 30 - 15, MY_Renamed + Rnd() * 30 - 15)
             Next
@@ -1237,7 +1237,7 @@ Module Tool
             DrawText("CONTINUE ?  " & CStr((800 - FlagTim) \ 60), 24, 60, True, 2.0, 2.0)
         End If
         If FlagTim > 200 And FlagTim < 800 And ((800 - FlagTim) Mod 60 = 0) Then
-            PlayResSound(4)
+            PlayResSound(Kin)
         End If
     End Sub
     Public Sub ShowHP(ByVal NowHP As Integer, ByVal MaxHP As Integer, ByVal Stretch As Boolean)
@@ -1684,11 +1684,11 @@ ERREND:
             If PreIndex > 0 Then
                 MTCont()
             End If
-            PlayResSound(4)
+            PlayResSound(Kin)
         Else
             NStop = True
             StopMidi()
-            PlayResSound(4)
+            PlayResSound(Kin)
             Win.Text = "Micro War " & Ver & " - 一時停止中"
         End If
     End Sub
