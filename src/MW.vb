@@ -91,10 +91,10 @@ SKIPDRAW:
 
         ' The status panel covers rows 150 to 182. The HP bar below is 6 pixels per point, so the
         ' full 20 HP is 120 pixels wide.
-        Call Tool.BitBlt(Tool.TDc, 0, 150, 256, 33, Tool.dc(4), 600, 300, Tool.SRCCOPY)
+        Call Tool.BitBlt(Tool.TDc, 0, 150, 256, 33, Tool.dc(4), 600, 300, Tool.SrcCopy)
 
         'HP関連
-        Call Tool.StretchBlt(Tool.TDc, 80, 166, 6 * Tool.HP, 12, Tool.dc(0), 130, 18, 60, 12, Tool.SRCCOPY)
+        Call Tool.StretchBlt(Tool.TDc, 80, 166, 6 * Tool.HP, 12, Tool.dc(0), 130, 18, 60, 12, Tool.SrcCopy)
 
         '周囲の情報
         S = "STAGE - " & Tool.PlayStage
@@ -241,8 +241,8 @@ SKIPDRAW:
                         ' 2 draws both the sprite and the shape.
                         If Not .OwnerDraw = 1 Then
                             '通常描画
-                            Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev), Tool.EW(Lev) * 2, Tool.EH(Lev) * 2, Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SRCAND)
-                            Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev), Tool.EW(Lev) * 2, Tool.EH(Lev) * 2, Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType), &H660046)
+                            Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev), Tool.EW(Lev) * 2, Tool.EH(Lev) * 2, Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SrcAnd)
+                            Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev), Tool.EW(Lev) * 2, Tool.EH(Lev) * 2, Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType), Tool.SrcInvert)
                         End If
                         '特殊描画
                         If .OwnerDraw > 0 Then
@@ -299,11 +299,11 @@ SKIPDRAW:
                                 Case 46 'ラブピ子
                                     ' The sprite is split into two halves of height EH, pushed
                                     ' Param3 above and below the centre.
-                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SRCAND)
-                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType), &H660046)
+                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType), Tool.SrcAnd)
+                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y - Tool.EH(Lev) - .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType), Tool.SrcInvert)
 
-                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), Tool.SRCAND)
-                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), &H660046)
+                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(1), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), Tool.SrcAnd)
+                                    Call Tool.BitBlt(Tool.TDc, .x - Tool.EW(Lev), .y + .Param3, Tool.EW(Lev) * 2, Tool.EH(Lev), Tool.dc(0), Tool.EX(.EType), Tool.EY(.EType) + Tool.EH(Lev), Tool.SrcInvert)
 
                                     If .Param2 < .Param1 And .FlagTim Mod 2 = 0 Then Call Tool.Ellipse(Tool.TDc, .x - .Param3, .y - .Param3, .x + .Param3, .y + .Param3)
 
@@ -353,8 +353,8 @@ SKIPDRAW:
                                     ElseIf .ActionFlag = 0 Or (.ActionFlag >= 11 And .ActionFlag <= 14) Or .ActionFlag = 20 Then
                                         For Tmp = 0 To Tool.EH(35) * 2 - 1
                                             TmpEx = .x + -1 * Math.Sign(Tmp Mod 2 - 0.5) * .Link * 4 * Math.Sin(.Link / 50 + Tmp * 2 * .Link / 100) - Tool.EW(35)
-                                            Call Tool.BitBlt(Tool.TDc, TmpEx, .y - Tool.EH(35) + Tmp, Tool.EW(35) * 2, 1, Tool.dc(1), Tool.EX(35), Tool.EY(35) + Tmp, Tool.SRCAND)
-                                            Call Tool.BitBlt(Tool.TDc, TmpEx, .y - Tool.EH(35) + Tmp, Tool.EW(35) * 2, 1, Tool.dc(0), Tool.EX(35), Tool.EY(35) + Tmp, &H660046)
+                                            Call Tool.BitBlt(Tool.TDc, TmpEx, .y - Tool.EH(35) + Tmp, Tool.EW(35) * 2, 1, Tool.dc(1), Tool.EX(35), Tool.EY(35) + Tmp, Tool.SrcAnd)
+                                            Call Tool.BitBlt(Tool.TDc, TmpEx, .y - Tool.EH(35) + Tmp, Tool.EW(35) * 2, 1, Tool.dc(0), Tool.EX(35), Tool.EY(35) + Tmp, Tool.SrcInvert)
                                         Next
                                     End If
 
@@ -397,8 +397,8 @@ SKIPDRAW:
                 If .Shown Then
                     '事後子弾描画
                     Tool.TamaExistance = Tool.TamaExistance + 1
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), Tool.Anim * 8, 8, Tool.SRCAND)
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), Tool.Anim * 8, 8, Tool.SRCPAINT)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), Tool.Anim * 8, 8, Tool.SrcAnd)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), Tool.Anim * 8, 8, Tool.SrcPaint)
                     '自機との当たり判定
                     If .x - Tool.MX < 7 And .x - Tool.MX > -7 And .y - Tool.MY_Renamed < 4 And .y - Tool.MY_Renamed > -4 And Tool.Flash = 0 And Tool.ActionFlag = 0 Then
                         .Shown = False
@@ -785,37 +785,37 @@ NEXTTAMA:
         Dim k As Integer
         ' While Flash runs, the ship shows only when Flash is a multiple of 3, giving a blink.
         If Tool.Flash Mod 3 = 0 Then
-            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(1), 0, 0, Tool.SRCAND)
-            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(0), 0, 0, Tool.SRCPAINT)
+            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(1), 0, 0, Tool.SrcAnd)
+            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(0), 0, 0, Tool.SrcPaint)
 
             ' Afterimages use trail slots 1, 3 and 5 and are drawn without a mask.
             If Tool.KeyC Then
-                Call Tool.BitBlt(Tool.TDc, Tool.PMX(1) - 8, Tool.PMY(1) - 4, 16, 8, Tool.dc(0), 12 * 16, 8, Tool.SRCPAINT)
-                Call Tool.BitBlt(Tool.TDc, Tool.PMX(3) - 8, Tool.PMY(3) - 4, 16, 8, Tool.dc(0), 12 * 16, 8 * 2, Tool.SRCPAINT)
-                Call Tool.BitBlt(Tool.TDc, Tool.PMX(5) - 8, Tool.PMY(5) - 4, 16, 8, Tool.dc(0), 12 * 16, 8 * 3, Tool.SRCPAINT)
+                Call Tool.BitBlt(Tool.TDc, Tool.PMX(1) - 8, Tool.PMY(1) - 4, 16, 8, Tool.dc(0), 12 * 16, 8, Tool.SrcPaint)
+                Call Tool.BitBlt(Tool.TDc, Tool.PMX(3) - 8, Tool.PMY(3) - 4, 16, 8, Tool.dc(0), 12 * 16, 8 * 2, Tool.SrcPaint)
+                Call Tool.BitBlt(Tool.TDc, Tool.PMX(5) - 8, Tool.PMY(5) - 4, 16, 8, Tool.dc(0), 12 * 16, 8 * 3, Tool.SrcPaint)
             End If
         End If
         For k = 7 To 8                       '描画
             With Tool.MTama(k)
                 If .Shown Then
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), 0, 3 * 8, Tool.SRCAND)
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), 0, 3 * 8, Tool.SRCPAINT)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), 0, 3 * 8, Tool.SrcAnd)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), 0, 3 * 8, Tool.SrcPaint)
                 End If
             End With
         Next
         For k = 5 To 6                       '描画
             With Tool.MTama(k)
                 If .Shown Then
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), 1 * 8, 3 * 8, Tool.SRCAND)
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), 1 * 8, 3 * 8, Tool.SRCPAINT)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(1), 1 * 8, 3 * 8, Tool.SrcAnd)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 4, 8, 8, Tool.dc(0), 1 * 8, 3 * 8, Tool.SrcPaint)
                 End If
             End With
         Next
         For k = 0 To 4               '描画
             With Tool.MTama(k)
                 If .Shown Then
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 2, 8, 4, Tool.dc(1), 0, 2 * 9, Tool.SRCAND)
-                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 2, 8, 4, Tool.dc(0), 0, 2 * 9, Tool.SRCPAINT)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 2, 8, 4, Tool.dc(1), 0, 2 * 9, Tool.SrcAnd)
+                    Call Tool.BitBlt(Tool.TDc, .x - 4, .y - 2, 8, 4, Tool.dc(0), 0, 2 * 9, Tool.SrcPaint)
                 End If
             End With
         Next
@@ -917,8 +917,8 @@ NEXTTAMA:
             ' The ship is drawn here, flying right by 1.5 pixels per frame, because JikiDraw runs
             ' only while ActionFlag is 0.
             Tool.MX = Tool.MX + 1.5
-            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(1), 0, 0, Tool.SRCAND)
-            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(0), 0, 0, Tool.SRCPAINT)
+            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(1), 0, 0, Tool.SrcAnd)
+            Call Tool.BitBlt(Tool.TDc, Tool.MX - 8, Tool.MY_Renamed - 4, 16, 8, Tool.dc(0), 0, 0, Tool.SrcPaint)
         End If
         ' After 400 frames ReplaySCFlag is latched, so later calls skip the display and come
         ' straight here. A first replay steps through stages without storing totals and resets

@@ -311,8 +311,8 @@ Module Scene
                 DrawText("YES", 76, 98, True, 2, 2, 10)
                 DrawText("NO", 156, 98, True, 2, 2, 10)
                 i = IIf(YesOrNo, 56, 136)
-                BitBlt(TDc, i, 102, 16, 8, dc(1), 0, 0, &H8800C6)
-                BitBlt(TDc, i, 102, 16, 8, dc(0), 0, 0, &HEE0086)
+                BitBlt(TDc, i, 102, 16, 8, dc(1), 0, 0, SrcAnd)
+                BitBlt(TDc, i, 102, 16, 8, dc(0), 0, 0, SrcPaint)
 
                 If KeyS And PKS = False Then
                     If YesOrNo Then SaveReplayFile(IIf(KeyBoardKey = "", "---", KeyBoardKey))
@@ -504,10 +504,10 @@ omakeerror:
         DrawText(mstr, 50, 83, True, 1, 1, 10)
         DrawText("EXIT", 50, 99, True, 1, 1, 10)
 
-        ' A mask pass with SRCAND followed by a MERGEPAINT pass draws the cursor sprite over the
+        ' A mask pass with SrcAnd followed by a SrcPaint pass draws the cursor sprite over the
         ' text without a box around it.
-        BitBlt(TDc, 30, ACursor * 16 + 35, 16, 8, dc(1), 0, 0, &H8800C6)
-        BitBlt(TDc, 30, ACursor * 16 + 35, 16, 8, dc(0), 0, 0, &HEE0086)
+        BitBlt(TDc, 30, ACursor * 16 + 35, 16, 8, dc(1), 0, 0, SrcAnd)
+        BitBlt(TDc, 30, ACursor * 16 + 35, 16, 8, dc(0), 0, 0, SrcPaint)
 
 
         If MTIsPlay() = 1 Then
@@ -544,7 +544,7 @@ MPJump:
                         If mdab(k) Then
                             ' Each of the 16 rows is 2 pixels high, and note k is drawn at x = 2k,
                             ' so notes 0 to 127 span the full 256-pixel width.
-                            BitBlt(TDc, 2 * k, 150 + i * 2, 2, 2, 0, 0, 0, &HFF0062)
+                            BitBlt(TDc, 2 * k, 150 + i * 2, 2, 2, 0, 0, 0, WhiteNess)
                         End If
                     Next
                 Next
@@ -580,16 +580,16 @@ MPJump:
                 DrawText("STAGE 1" & vbLf & "STAGE 2" & vbLf & "STAGE 3" & vbLf & "STAGE 4" & vbLf & "STAGE 5" & vbLf & vbLf & "EXIT", 64, 80, True, 1, 1, 10)
 
                 If ACount = 0 Then
-                    BitBlt(TDc, 30, 40, 16, 8, dc(1), 0, 0, &H8800C6)
-                    BitBlt(TDc, 30, 40, 16, 8, dc(0), 0, 0, &HEE0086)
+                    BitBlt(TDc, 30, 40, 16, 8, dc(1), 0, 0, SrcAnd)
+                    BitBlt(TDc, 30, 40, 16, 8, dc(0), 0, 0, SrcPaint)
                 ElseIf ACount = 6 Then
-                    BitBlt(TDc, 30, 140, 16, 8, dc(1), 0, 0, &H8800C6)
-                    BitBlt(TDc, 30, 140, 16, 8, dc(0), 0, 0, &HEE0086)
+                    BitBlt(TDc, 30, 140, 16, 8, dc(1), 0, 0, SrcAnd)
+                    BitBlt(TDc, 30, 140, 16, 8, dc(0), 0, 0, SrcPaint)
                 Else
                     ' Entries 1 to 5 sit at y = 80 to 120, and EXIT sits at 140 because of the
                     ' blank line before it.
-                    BitBlt(TDc, 30, ACount * 10 + 70, 16, 8, dc(1), 0, 0, &H8800C6)
-                    BitBlt(TDc, 30, ACount * 10 + 70, 16, 8, dc(0), 0, 0, &HEE0086)
+                    BitBlt(TDc, 30, ACount * 10 + 70, 16, 8, dc(1), 0, 0, SrcAnd)
+                    BitBlt(TDc, 30, ACount * 10 + 70, 16, 8, dc(0), 0, 0, SrcPaint)
                 End If
 
 
@@ -700,8 +700,8 @@ MPJump:
                         Next
                         P(3) = P(0)
                         Polyline(TDc, P(0), 4)
-                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(1), EX(APos), EY(APos), &H8800C6)
-                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(0), EX(APos), EY(APos), &H660046)
+                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(1), EX(APos), EY(APos), SrcAnd)
+                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(0), EX(APos), EY(APos), SrcInvert)
                         DrawText("HEIGHT - " & EH(APos) * 2, 15, 70, True, 1, 1, 10)
                         DrawText("WIDTH  - " & EW(APos) * 2, 15, 80, True, 1, 1, 10)
                     Case Else
@@ -718,8 +718,8 @@ MPJump:
                         End If
                         ' Sprites are centred at (175, 100). EW and EH are half sizes, so the
                         ' displayed width and height are doubled.
-                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(1), EX(APos), EY(APos), &H8800C6)
-                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(0), EX(APos), EY(APos), &H660046)
+                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(1), EX(APos), EY(APos), SrcAnd)
+                        BitBlt(TDc, 175 - EW(APos), 100 - EH(APos), EW(APos) * 2, EH(APos) * 2, dc(0), EX(APos), EY(APos), SrcInvert)
                         DrawText("HEIGHT - " & EH(APos) * 2, 15, 70, True, 1, 1, 10)
                         DrawText("WIDTH  - " & EW(APos) * 2, 15, 80, True, 1, 1, 10)
                 End Select
