@@ -232,7 +232,7 @@ SKIPDRAW:
         ' Enemies are drawn in two passes by ZParam, so ZParam 1 shapes are painted over ZParam 0
         ' sprites.
         For Z = 0 To 1                      '描画(奥から)
-            For k = 0 To 60
+            For k = 0 To Tool.NumE
                 With Tool.Enemy(k)
                     If .Shown And .ZParam = Z Then
                         Lev = .EType
@@ -384,7 +384,7 @@ SKIPDRAW:
         Tool.TamaExistance = 0
         ' Enemy bullets move here, by Param1 and Param2 per frame, not in TekiMove. There are 201
         ' of them.
-        For k = 0 To 200                     '子弾描画
+        For k = 0 To Tool.NumT                     '子弾描画
             With Tool.ETama(k)
                 If .Shown Then
                     '子弾移動
@@ -435,7 +435,7 @@ SKIPDRAW:
                 MY = .y
                 ExistTama = .Shown
                 If ExistTama Then
-                    For k = 0 To 60
+                    For k = 0 To Tool.NumE
                         With Tool.Enemy(k)
                             If .Shown Then
                                 HitFlag = False                 '敵を移動
@@ -530,7 +530,7 @@ SKIPDRAW:
         Next
 
         If Tool.Flash = 0 And Tool.ActionFlag = 0 Then
-            For k = 0 To 60                  '敵の弾と自機
+            For k = 0 To Tool.NumE                  '敵の弾と自機
                 ' Flash is read again inside the loop. Once one contact has set Flash, the rest of
                 ' this pass is skipped, so at most one body hit lands per frame.
                 If Tool.Flash Then GoTo NEXTTAMA
@@ -956,7 +956,7 @@ NEXTTAMA:
         ' the shapes and shots that bosses make (EnergyMove), the parts that hang on a boss
         ' through Link (KodomoMove) and the bosses (BossMove). Explosions step 42 -> 43 -> 44 ->
         ' gone, 4 frames each.
-        For k = 0 To 60
+        For k = 0 To Tool.NumE
             With Tool.Enemy(k)
                 If .Shown Then
                     .Frame = .Frame + 1
@@ -1653,7 +1653,7 @@ NEXTTAMA:
         Dim L As Short, NewEn As Short, Num As Integer
 
         Teki = -1
-        For k = 0 To 60
+        For k = 0 To Tool.NumE
             With Tool.Enemy(k)
                 If Not .Shown Then
                     .EType = EET

@@ -670,14 +670,14 @@ MPJump:
 
                         ' Four points at angles j±6 and 180±6 degrees make a thin bar through the
                         ' centre that turns 3 degrees per tick.
-                        P(0).x = CInt(175 + 50 * Math.Cos(CDbl(i + j) * (3.1415926 / 180.0#)))
-                        P(0).y = CInt(100 + 50 * Math.Sin(CDbl(i + j) * (3.1415926 / 180.0#)))
-                        P(1).x = CInt(175 + 50 * Math.Cos(CDbl(180 - i + j) * (3.1415926 / 180.0#)))
-                        P(1).y = CInt(100 + 50 * Math.Sin(CDbl(180 - i + j) * (3.1415926 / 180.0#)))
-                        P(2).x = CInt(175 + 50 * Math.Cos(CDbl(180 + i + j) * (3.1415926 / 180.0#)))
-                        P(2).y = CInt(100 + 50 * Math.Sin(CDbl(180 + i + j) * (3.1415926 / 180.0#)))
-                        P(3).x = CInt(175 + 50 * Math.Cos(CDbl(0 - i + j) * (3.1415926 / 180.0#)))
-                        P(3).y = CInt(100 + 50 * Math.Sin(CDbl(0 - i + j) * (3.1415926 / 180.0#)))
+                        P(0).x = CInt(175 + 50 * Math.Cos((i + j) * RADIAN))
+                        P(0).y = CInt(100 + 50 * Math.Sin((i + j) * RADIAN))
+                        P(1).x = CInt(175 + 50 * Math.Cos((180 - i + j) * RADIAN))
+                        P(1).y = CInt(100 + 50 * Math.Sin((180 - i + j) * RADIAN))
+                        P(2).x = CInt(175 + 50 * Math.Cos((180 + i + j) * RADIAN))
+                        P(2).y = CInt(100 + 50 * Math.Sin((180 + i + j) * RADIAN))
+                        P(3).x = CInt(175 + 50 * Math.Cos((0 - i + j) * RADIAN))
+                        P(3).y = CInt(100 + 50 * Math.Sin((0 - i + j) * RADIAN))
                         Polygon(TDc, P(0), 4)
 
                     Case 29
@@ -695,8 +695,8 @@ MPJump:
 
                     Case 32
                         For i = 0 To 2
-                            P(i).x = CInt(175 + 60 * Math.Cos((120 * i - FlagTim * 3) * (3.1415926 / 180.0#)))
-                            P(i).y = CInt(100 + 60 * Math.Sin((120 * i - FlagTim * 3) * (3.1415926 / 180.0#)))
+                            P(i).x = CInt(175 + 60 * Math.Cos((120 * i - FlagTim * 3) * RADIAN))
+                            P(i).y = CInt(100 + 60 * Math.Sin((120 * i - FlagTim * 3) * RADIAN))
                         Next
                         P(3) = P(0)
                         Polyline(TDc, P(0), 4)

@@ -629,15 +629,13 @@ Module Tool
         ' Nanido rises by 2 per difficulty step and by 1 per stage: HARD (Nan 1) on stage 3 gives
         ' 4.
         Nanido = Nan * 2 + PlayStage - 1
-        ' These loop bounds must follow NumE (60) and NumT (200), the upper bounds of Enemy and
-        ' ETama.
-        For i = 0 To 60
+        For i = 0 To NumE
             Enemy(i).Shown = False
         Next
         For i = 0 To 8
             MTama(i).Shown = False
         Next
-        For i = 0 To 200
+        For i = 0 To NumT
             ETama(i).Shown = False
         Next
         For i2 = 0 To AEnemy
@@ -1088,8 +1086,8 @@ Module Tool
         ElseIf PlayStage = 3 Then
             BitBlt(TDc, 0, 0, 256, 150, dc(4), Eff(4), 150, SrcCopy)
             BitBlt(TDc, 0, 0, 256, 150, dc(4), Eff(3), 150, SrcPaint)
-            Eff(4) = Eff(4) + 6 + 2.5 * Math.Cos(Eff(2) * 1.4 * (3.1415926 / 180))
-            Eff(3) = Eff(3) + 4 + 1.5 * Math.Sin(Eff(2) * (3.1415926 / 180))
+            Eff(4) = Eff(4) + 6 + 2.5 * Math.Cos(Eff(2) * 1.4 * RADIAN)
+            Eff(3) = Eff(3) + 4 + 1.5 * Math.Sin(Eff(2) * RADIAN)
             Eff(2) = Eff(2) + 2.5
             If Eff(4) > 650 Then Eff(4) = Eff(4) - 650
             If Eff(3) > 650 Then Eff(3) = Eff(3) - 650
@@ -1108,7 +1106,7 @@ Module Tool
             If FlagTim = 0 Then
                 MsgBox("0")
             End If
-            Eff(2) = 120 * Math.Sin(Eff(3) * (3.1415926 / 180))
+            Eff(2) = 120 * Math.Sin(Eff(3) * RADIAN)
             Eff(3) = Eff(3) + 0.5
             If Eff(3) > 360 Then Eff(3) = 0
 
@@ -1117,9 +1115,9 @@ Module Tool
             ' fill the top 110 lines and rows 0 to 39 the rest. The second layer uses the
             ' complementary split and a horizontal shift of 325, half of 650.
             en = (Eff(2) Mod 150 + 150) Mod 150
-            Eff(4) = Eff(4) + 4.5 + 2 * Math.Sin(Eff(3) * (3.1415926 / 180))
+            Eff(4) = Eff(4) + 4.5 + 2 * Math.Sin(Eff(3) * RADIAN)
             If Eff(4) > 650 Then Eff(4) = Eff(4) - 650
-            Eff(5) = Eff(5) + 4.5 - 2 * Math.Cos(Eff(3) * (3.1415926 / 180))
+            Eff(5) = Eff(5) + 4.5 - 2 * Math.Cos(Eff(3) * RADIAN)
             If Eff(5) > 650 Then Eff(5) = Eff(5) - 650
             BitBlt(TDc, 0, 0, 256, 150 - en, dc(4), Eff(4), en, SrcCopy)
             BitBlt(TDc, 0, 150 - en, 256, en, dc(4), Eff(4), 0, SrcCopy)
