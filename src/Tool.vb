@@ -865,16 +865,16 @@ Module Tool
             KeyU = False : KeyD = False : KeyR = False : KeyL = False
             KeyS = False : KeyC = False : KeyS2 = False
 
-            ' Virtual-key codes: arrows are 37 to 40, Space and Z give S, X and Ctrl give C. The
-            ' high bit 32768 of GetAsyncKeyState means the key is down now.
-            KeyU = KeyU Or (GetAsyncKeyState(38) And 32768)
-            KeyD = KeyD Or (GetAsyncKeyState(40) And 32768)
-            KeyL = KeyL Or (GetAsyncKeyState(37) And 32768)
-            KeyR = KeyR Or (GetAsyncKeyState(39) And 32768)
-            KeyS = KeyS Or (GetAsyncKeyState(32) And 32768)
-            KeyS = KeyS Or (GetAsyncKeyState(90) And 32768)
-            KeyC = KeyC Or (GetAsyncKeyState(88) And 32768)
-            KeyC = KeyC Or (GetAsyncKeyState(17) And 32768)
+            ' Space and Z give S, X and Ctrl give C. The high bit 32768 of GetAsyncKeyState means
+            ' the key is down now.
+            KeyU = KeyU Or (GetAsyncKeyState(System.Windows.Forms.Keys.Up) And 32768)
+            KeyD = KeyD Or (GetAsyncKeyState(System.Windows.Forms.Keys.Down) And 32768)
+            KeyL = KeyL Or (GetAsyncKeyState(System.Windows.Forms.Keys.Left) And 32768)
+            KeyR = KeyR Or (GetAsyncKeyState(System.Windows.Forms.Keys.Right) And 32768)
+            KeyS = KeyS Or (GetAsyncKeyState(System.Windows.Forms.Keys.Space) And 32768)
+            KeyS = KeyS Or (GetAsyncKeyState(System.Windows.Forms.Keys.Z) And 32768)
+            KeyC = KeyC Or (GetAsyncKeyState(System.Windows.Forms.Keys.X) And 32768)
+            KeyC = KeyC Or (GetAsyncKeyState(System.Windows.Forms.Keys.ControlKey) And 32768)
             ' KeyS2 copies the live S state before any replay overwrite.
             KeyS2 = KeyS
 
