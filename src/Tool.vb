@@ -833,15 +833,15 @@ Module Tool
         FPS = 0
     End Sub
     Public Sub InputProc()
-        Static BefEsk As Boolean
-        Dim top As Boolean
+        Static BefPauseButton As Boolean
+        Dim PauseButton As Boolean
         Dim sbutt As Short
-        Dim ijoy As Boolean
+        Dim Focused As Boolean
 
         KeyU = False : KeyD = False : KeyR = False : KeyL = False
         KeyS = False : KeyC = False : KeyS2 = False
 
-        ijoy = False : top = False
+        Focused = False : PauseButton = False
         If CanJoy = 1 Then
             ' 52 is the byte size of the JOYINFOEX structure that joyGetPosEx fills.
             JIE.dwSize = 52
@@ -860,7 +860,7 @@ Module Tool
                 KeyS2 = True
             End If
             If ((sbutt \ 2) Mod 2) = 1 Then KeyC = True
-            If ((sbutt \ 4) Mod 2) = 1 Then top = True
+            If ((sbutt \ 4) Mod 2) = 1 Then PauseButton = True
         Else
             KeyU = False : KeyD = False : KeyR = False : KeyL = False
             KeyS = False : KeyC = False : KeyS2 = False
@@ -879,16 +879,14 @@ Module Tool
             KeyS2 = KeyS
 
         End If
-        Dim h As IntPtr
-        h = Win.Handle
-        ijoy = (h.ToInt32 = GetForegroundWindow)
+        Focused = (Win.Handle.ToInt32 = GetForegroundWindow)
         ' Pause toggles on the press edge of the third joystick button (F3 pauses through the
         ' menu), but only while the window has focus. When the window loses focus the game
         ' pauses once; the NStop check stops it from toggling back on every frame.
-        If (top And ijoy And Not BefEsk) Or (Not ijoy And Not NStop) Then
+        If (PauseButton And Focused And Not BefPauseButton) Or (Not Focused And Not NStop) Then
             PauseProc()
         End If
-        BefEsk = top
+        BefPauseButton = PauseButton
     End Sub
     Public Sub ResetProc()
         Dim i As Integer
