@@ -105,22 +105,22 @@ Private Declare Function BitBlt Lib "gdi32" (ByVal hDestDC As Integer, ByVal x A
 
 'API宣言 iniファイルの作成&読み込み
 	Public Function GetIni(ByRef AppName As String, ByRef Key As String, ByRef [Default] As String) As String
-	Dim n As Integer, ss As String, male As String, ret As String
+	Dim n As Integer, ss As String, buf As String
 	ss = AddPath(My.Application.Info.DirectoryPath) & "mwar.ini"
-	male = New String(" "c, 255)
-	ret = GetPrivateProfileString(AppName, Key, [Default], male, 255, ss)
-	male = Trim(male)
+	buf = New String(" "c, 255)
+	GetPrivateProfileString(AppName, Key, [Default], buf, 255, ss)
+	buf = Trim(buf)
 	' The call fills the space-padded buffer and ends the value with Chr(0), so everything from
 	' the first Chr(0) on is cut off.
-	n = InStr(male, Chr(0))
-	If n Then male = Left(male, n - 1)
-	GetIni = male
+	n = InStr(buf, Chr(0))
+	If n Then buf = Left(buf, n - 1)
+	GetIni = buf
 	End Function
 
 	Public Sub WriteIni(ByRef AppName As String, ByRef Key As String, ByRef WriteText As String)
-		Dim ss As String, ret As Integer
+		Dim ss As String
 		ss = AddPath(My.Application.Info.DirectoryPath) & "mwar.ini"
-		ret = WritePrivateProfileString(AppName, Key, WriteText, ss)
+		WritePrivateProfileString(AppName, Key, WriteText, ss)
 
 	End Sub
 

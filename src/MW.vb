@@ -3,8 +3,6 @@ Option Explicit On
 Module MW
     '==================================================================
     Public Sub MainLoop()                           'メインループ
-        Dim MousePoint(3) As Tool.POINTAPI
-
         Do
             If Not Win.Visible Then Exit Sub
 
@@ -74,8 +72,6 @@ SKIPDRAW:
 
         Dim MS As String
         Dim S As String
-
-        Dim MousePoint(3) As Tool.POINTAPI
 
         If Tool.Flash > 0 Then Tool.Flash = Tool.Flash - 1
         ' Runs only during play. HP is clamped to 0 so the 6-pixels-per-point HP bar never gets a
@@ -222,7 +218,7 @@ SKIPDRAW:
         Dim Lev As Integer, k As Integer, Tmp As Integer, Z As Integer
 
         Dim Num As Integer
-        Dim MousePoint(3) As Tool.POINTAPI
+        Dim Corner(3) As Tool.POINTAPI
         Dim TmpEx As Single
 
         Dim S As String
@@ -260,15 +256,15 @@ SKIPDRAW:
                                     ' The four corners lie at radius Param1, at angles ±Param2 and
                                     ' 180 ± Param2, all turned by Param3. CheckCrash tests the
                                     ' same rectangle.
-                                    MousePoint(0).x = .x + .Param1 * Math.Cos((.Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(0).y = .y + .Param1 * Math.Sin((.Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(1).x = .x + .Param1 * Math.Cos((180 - .Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(1).y = .y + .Param1 * Math.Sin((180 - .Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(2).x = .x + .Param1 * Math.Cos((180 + .Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(2).y = .y + .Param1 * Math.Sin((180 + .Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(3).x = .x + .Param1 * Math.Cos((-.Param2 + .Param3) * Tool.RADIAN)
-                                    MousePoint(3).y = .y + .Param1 * Math.Sin((-.Param2 + .Param3) * Tool.RADIAN)
-                                    Call Tool.Polygon(Tool.TDc, MousePoint(0), 4)
+                                    Corner(0).x = .x + .Param1 * Math.Cos((.Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(0).y = .y + .Param1 * Math.Sin((.Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(1).x = .x + .Param1 * Math.Cos((180 - .Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(1).y = .y + .Param1 * Math.Sin((180 - .Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(2).x = .x + .Param1 * Math.Cos((180 + .Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(2).y = .y + .Param1 * Math.Sin((180 + .Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(3).x = .x + .Param1 * Math.Cos((-.Param2 + .Param3) * Tool.RADIAN)
+                                    Corner(3).y = .y + .Param1 * Math.Sin((-.Param2 + .Param3) * Tool.RADIAN)
+                                    Call Tool.Polygon(Tool.TDc, Corner(0), 4)
 
                                 Case 29 'エナジー(p)
                                     Call Tool.SetBrush(0)
@@ -336,15 +332,15 @@ SKIPDRAW:
                                             If .Param4 >= 0 Then
                                                 Call Tool.SetBrush(2)
                                                 Call Tool.Ellipse(Tool.TDc, .x - .Param4, .y - .Param4, .x + .Param4, .y + .Param4)
-                                                MousePoint(0).x = .x + .Param4 * Math.Cos((.Param3 - 90) * Tool.RADIAN)
-                                                MousePoint(0).y = .y + .Param4 * Math.Sin((.Param3 - 90) * Tool.RADIAN)
-                                                MousePoint(3).x = .x + .Param4 * Math.Cos((.Param3 + 90) * Tool.RADIAN)
-                                                MousePoint(3).y = .y + .Param4 * Math.Sin((.Param3 + 90) * Tool.RADIAN)
-                                                MousePoint(1).x = MousePoint(0).x + 320 * Math.Cos(.Param3 * Tool.RADIAN)
-                                                MousePoint(1).y = MousePoint(0).y + 320 * Math.Sin(.Param3 * Tool.RADIAN)
-                                                MousePoint(2).x = MousePoint(3).x + 320 * Math.Cos(.Param3 * Tool.RADIAN)
-                                                MousePoint(2).y = MousePoint(3).y + 320 * Math.Sin(.Param3 * Tool.RADIAN)
-                                                Call Tool.Polygon(Tool.TDc, MousePoint(0), 4)
+                                                Corner(0).x = .x + .Param4 * Math.Cos((.Param3 - 90) * Tool.RADIAN)
+                                                Corner(0).y = .y + .Param4 * Math.Sin((.Param3 - 90) * Tool.RADIAN)
+                                                Corner(3).x = .x + .Param4 * Math.Cos((.Param3 + 90) * Tool.RADIAN)
+                                                Corner(3).y = .y + .Param4 * Math.Sin((.Param3 + 90) * Tool.RADIAN)
+                                                Corner(1).x = Corner(0).x + 320 * Math.Cos(.Param3 * Tool.RADIAN)
+                                                Corner(1).y = Corner(0).y + 320 * Math.Sin(.Param3 * Tool.RADIAN)
+                                                Corner(2).x = Corner(3).x + 320 * Math.Cos(.Param3 * Tool.RADIAN)
+                                                Corner(2).y = Corner(3).y + 320 * Math.Sin(.Param3 * Tool.RADIAN)
+                                                Call Tool.Polygon(Tool.TDc, Corner(0), 4)
                                             End If
                                         End If
                                     ' The sprite is drawn one pixel row at a time. Alternate rows
@@ -425,7 +421,6 @@ SKIPDRAW:
         Dim i As Integer, MX As Integer, MY As Integer
         Dim k As Integer, Tmp As Single, HitFlag As Boolean
         Dim ExistTama As Boolean
-        Dim MousePoint(3) As Tool.POINTAPI
 
         For i = 0 To 8                           '自機の弾と敵
             With Tool.MTama(i)

@@ -603,12 +603,11 @@ MPJump:
                         Case 1 To 5
                             If True Then
                                 Dim dat() As Byte
-                                Dim bi As Integer
                                 ' Menu entries 1 to 5 load stage resources 11 to 15. ACount keeps
                                 ' the stage number for the title of the stage viewer.
                                 dat = LoadMyResData(10 + ACount)
                                 With New IO.BinaryReader(New IO.MemoryStream(dat))
-                                    bi = .ReadInt32()            '//id(4byte)
+                                    .ReadInt32()            '//id(4byte)
                                     AEnemyNum = .ReadInt16()
                                     ' The count read is the last index, not the number of records:
                                     ' a count of 40 reads 41 records of four Int16 values after a

@@ -203,7 +203,7 @@ Module Tool
         MainLoop()
     End Sub
     Public Sub InitSound()
-        STInit(CInt(Win.Handle.ToInt32), 0)
+        STInit(Win.Handle.ToInt32, 0)
         MakeWave(21, Crash, 7)
         MakeWave(22, Damage, 10)
         MakeWave(23, GetItem, 3)
@@ -552,7 +552,7 @@ Module Tool
         ' Stage resource layout: an Int32 that is not used, an Int16 upper index of the spawn
         ' table, then that many plus one records of four Int16 values: EType, NumEnemy, Timing,
         ' Delay.
-        Dim ussize As Integer = br.ReadInt32()
+        br.ReadInt32()
         AEnemy = br.ReadInt16()
         ReDim Edata(AEnemy)
         ReDim PEnemy(AEnemy)
@@ -579,7 +579,6 @@ Module Tool
     End Sub
     Public Sub InitStage()
         Dim i As Short
-        Dim repl As ReplayData()
         Dim j As Integer
         Dim i2 As Short
         If ReplayMode = 0 Then
@@ -604,22 +603,20 @@ Module Tool
         FlagTim = 0
         ActionFlag = 0
 
-        ' repl refers to the same array as Replay, so the seed, difficulty and buffer set here
-        ' land in Replay itself.
-        repl = Replay : j = (PlayStage - 1) Mod 5 + 1
+        j = (PlayStage - 1) Mod 5 + 1
         If ReplayMode = 0 Then
             ' Calling Rnd with a negative argument reseeds the generator, so reseeding with the
             ' stored seed makes playback draw the same random sequence as the recording. Any
             ' change to the number or order of Rnd calls during play makes older replays diverge.
-            repl(j).Seed = timeGetTime()
-            Rnd(-repl(j).Seed)
-            repl(j).Difficulty = Nan
-            ReDim repl(j).KeySet(10000)
+            Replay(j).Seed = timeGetTime()
+            Rnd(-Replay(j).Seed)
+            Replay(j).Difficulty = Nan
+            ReDim Replay(j).KeySet(10000)
         Else
             ' Playback also forces the recorded difficulty, overriding the one chosen on the title
             ' screen.
-            Rnd(-repl(j).Seed)
-            Nan = repl(j).Difficulty
+            Rnd(-Replay(j).Seed)
+            Nan = Replay(j).Difficulty
         End If
 
         For i = 0 To 10
@@ -907,7 +904,6 @@ Module Tool
     End Sub
     Public Sub KeyBufferProc()
         Dim s As Short
-        Dim repl As ReplayData()
         Dim j As Integer
 
         ReplaySCFlag = False
@@ -927,12 +923,12 @@ Module Tool
 
         ' Stages 1 to 5 use slots 1 to 5, and stage 6 wraps to slot 1: (6 - 1) Mod 5 + 1 = 1. This
         ' matches the single-slot file written for the special stage.
-        repl = Replay : j = (PlayStage - 1) Mod 5 + 1
+        j = (PlayStage - 1) Mod 5 + 1
         If ReplayMode = 0 Then
             ' KeySet starts with upper bound 10000 from InitStage. At frames 10000, 20000 and so
             ' on it grows by another 10000 before the write, so FlagTim stays a valid index.
             If FlagTim Mod 10000 = 0 And FlagTim >= 10000 Then
-                ReDim Preserve repl(j).KeySet(FlagTim + 10000)
+                ReDim Preserve Replay(j).KeySet(FlagTim + 10000)
             End If
             ' Key byte layout shared with playback: bit 0 up, bit 1 down, bit 2 left, bit 3 right,
             ' bit 4 button S, bit 5 button C. Up with S held is stored as 17.
@@ -943,13 +939,13 @@ Module Tool
             If KeyR Then s = s + 8
             If KeyS Then s = s + 16
             If KeyC Then s = s + 32
-            repl(j).KeySet(FlagTim) = s
-            repl(j).Length = FlagTim
+            Replay(j).KeySet(FlagTim) = s
+            Replay(j).Length = FlagTim
         Else
             ' Past the recorded Length the replay ends and the game resets to the title. The
             ' message box appears only for file playback, not for the attract demo.
-            If FlagTim <= repl(j).Length Then
-                s = repl(j).KeySet(FlagTim)
+            If FlagTim <= Replay(j).Length Then
+                s = Replay(j).KeySet(FlagTim)
                 KeyU = s And &H1
                 KeyD = s And &H2
                 KeyL = s And &H4
@@ -1252,17 +1248,15 @@ Module Tool
     ''' Syou is set. The picture box's DC comes from GetDC and goes back with ReleaseDC.
     ''' </summary>
     Public Sub RefreshWindow(ByVal Action As Integer)
-        Dim other As Integer
         Dim hdc As Integer
 
         hdc = GetDC(Win.Picture1.Handle.ToInt32)
 
-        other = dc(3)
         If Action = 0 Then
-            If Not Syou Then StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, other, 0, 0, 256, 183, SrcCopy)
-            If Syou Then StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, other, 0, 0, 256, 183, SrcNotCopy)
+            If Not Syou Then StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, dc(3), 0, 0, 256, 183, SrcCopy)
+            If Syou Then StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, dc(3), 0, 0, 256, 183, SrcNotCopy)
         Else
-            StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, other, 0, 0, 256, 183, SrcCopy)
+            StretchBlt(hdc, 0, 0, 256 * Kakudai, 183 * Kakudai, dc(3), 0, 0, 256, 183, SrcCopy)
         End If
         ReleaseDC(Win.Picture1.Handle.ToInt32, hdc)
     End Sub
@@ -1364,7 +1358,7 @@ Module Tool
         FilePut(1, System.Text.Encoding.ASCII.GetBytes(Ename))
         FilePut(1, CInt(ReplayVersion))
         FilePut(1, System.Text.Encoding.ASCII.GetBytes(EntryName))
-        FilePut(1, CInt(FNum))
+        FilePut(1, FNum)
         If PS <> 5 Then
             For i = 1 To FNum
                 FilePut(1, Destroyed(i))

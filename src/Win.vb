@@ -2,12 +2,7 @@ Friend Class Win
 	Inherits System.Windows.Forms.Form
 
 	Private Sub Win_KeyDown(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-		Dim KeyCode As Short = eventArgs.KeyCode
-		' Modifier bits sit above the key code, so dividing by &H10000 moves them down: Shift
-		' gives 1, Control 2, Alt 4.
-		Dim Shift As Short = eventArgs.KeyData \ &H10000
-
-		Select Case KeyCode
+		Select Case eventArgs.KeyCode
 			Case System.Windows.Forms.Keys.Escape
 				Me.Close()
 		End Select
