@@ -7,7 +7,7 @@ Module Scene
     Private MIDPlayBase As Integer
     Private MIDPlayLength As Integer
     Private MIDPlayVisible As Boolean
-    Private MidPlayMIDFileName As String
+    Private MIDPlayDir As String
     Private MIDPlayName As String
     Private AMessage As String
     Private ACursor As Integer
@@ -82,7 +82,6 @@ Module Scene
     Sub VersionInfo()
 
         Dim s As String
-        Dim p, c As String
         DrawTitle()
         s = "MICRO MONOCHROME SHOOTING"
         DrawText(s, 28, 20, True, 1, 1, 10)
@@ -109,15 +108,12 @@ Module Scene
         If (KeyU And PKU = False) Or (KeyR And PKR = False) Then
             DebugLevel += 1
             DebugLevel = Cover(DebugLevel, 0, MaxDebugLevel)
-            p = "Micro War" : c = "DebugLevel" : s = CStr(DebugLevel)
-            ' The level is saved on every change. Both branches write the same section and key; p
-            ' and c only swap roles in the second branch.
-            WriteIni(p, c, s)
+            ' The level is saved on every change.
+            WriteIni("Micro War", "DebugLevel", CStr(DebugLevel))
         ElseIf (KeyD And PKD = False) Or (KeyL And PKL = False) Then
             DebugLevel -= 1
             DebugLevel = Cover(DebugLevel, 0, MaxDebugLevel)
-            c = "Micro War" : p = "DebugLevel" : s = CStr(DebugLevel)
-            WriteIni(c, p, s)
+            WriteIni("Micro War", "DebugLevel", CStr(DebugLevel))
         End If
 
         If KeyS Then
@@ -391,10 +387,10 @@ omakeerror:
                     Else
                         ' The folder of the last chosen file is remembered as the start folder for
                         ' the next choice.
-                        If MidPlayMIDFileName = "" Then MidPlayMIDFileName = My.Application.Info.DirectoryPath
-                        mstr = Trim(GetMIDFileName(MidPlayMIDFileName))
+                        If MIDPlayDir = "" Then MIDPlayDir = My.Application.Info.DirectoryPath
+                        mstr = Trim(GetMIDFileName(MIDPlayDir))
                         If mstr <> "" And Dir(mstr) <> "" Then
-                            MidPlayMIDFileName = GetPath(mstr)
+                            MIDPlayDir = GetPath(mstr)
                             MIDPlayName = UCase(TakeAwayPath(mstr))
                             StopMidi()
                             MTReadFile(mstr)
@@ -532,12 +528,7 @@ MPJump:
                 SetBrush(1)
                 Rectangle(TDc, -1, 149, 257, 183)
                 For i = 0 To 15
-
-                    If i <> 9 Then
-                        MTGetPlayInfo(i, mda)
-                    Else
-                        MTGetPlayInfo(i, mda)
-                    End If
+                    MTGetPlayInfo(i, mda)
                     MTGetNoteBool(mda, mdab)
                     j = mda.bbPB / 4096
                     For k = 0 To 127
@@ -659,8 +650,8 @@ MPJump:
 
                     Case 20
 
-                        MoveToEx(TDc, CInt(175 + 50 * Math.Cos(CDbl(FlagTim) / 12)), CInt(100 + 50 * Math.Sin(CDbl(FlagTim) / 12)), 0)
-                        LineTo(TDc, CInt(175 - 50 * Math.Cos(CDbl(FlagTim) / 12)), CInt(100 - 50 * Math.Sin(CDbl(FlagTim) / 12)))
+                        MoveToEx(TDc, CInt(175 + 50 * Math.Cos(FlagTim / 12)), CInt(100 + 50 * Math.Sin(FlagTim / 12)), 0)
+                        LineTo(TDc, CInt(175 - 50 * Math.Cos(FlagTim / 12)), CInt(100 - 50 * Math.Sin(FlagTim / 12)))
 
                     Case 21
                         SetBrush(1)

@@ -1045,7 +1045,7 @@ Module Tool
         Dim t, t2 As Integer
         Dim tk, tc As Single
         Dim en As Integer
-        Dim tbrush As Integer
+        Dim tpen As Integer
         Dim s As Integer
 
         BitBlt(TDc, 0, 0, 256, 150, 0, 0, 0, BlackNess)
@@ -1057,8 +1057,8 @@ Module Tool
             tk = Math.Sin(Eff(5) / 10)
             tc = 85 * (2 + tk)
             BitBlt(TDc, Eff2(0), 0, 150, 150, dc(4), 150, 300, SrcAnd)
-            ' The brush is selected, used and deselected before DeleteObject, for the same reason.
-            ' tc is 85 * (2 + sin), so it ranges from 85 to 255.
+            ' The brush is selected, used and deselected before DeleteObject, which does not free an
+            ' object still selected into a DC. tc is 85 * (2 + sin), so it ranges from 85 to 255.
             t2 = CreateSolidBrush(RGB(tc, tc, tc))
             t = SelectObject(dc(4), t2)
             Rectangle(dc(4), 299, 300, 450, 450)
@@ -1126,7 +1126,7 @@ Module Tool
             ' back, because DeleteObject does not free an object still selected into a DC.
             ' Brightness swings between 85 and 255.
             Ld = CreatePen(0, 1, RGB(tc, tc, tc))
-            tbrush = SelectObject(TDc, Ld)
+            tpen = SelectObject(TDc, Ld)
             If FlagTim <= 1 Then
                 For i = 0 To 14
                     Buf(i).Shown = False
@@ -1164,7 +1164,7 @@ Module Tool
                 End With
             Next
 
-            SelectObject(TDc, tbrush)
+            SelectObject(TDc, tpen)
             DeleteObject(Ld)
         End If
 
@@ -1178,7 +1178,7 @@ Module Tool
             End If
             If Tim > 40 And Tim < 440 And (Tim \ 30) Mod 2 = 1 And PlayStage <> 0 Then
                 If PlayStage <= 5 Then
-                    DrawText("STAGE " & CInt(PlayStage), 72, 34, False, 2, 2)
+                    DrawText("STAGE " & PlayStage, 72, 34, False, 2, 2)
                 ElseIf PlayStage = 6 Then
                     DrawText("SPECIAL STAGE", 24, 34, False, 2.0, 2.0)
                 End If
@@ -1332,7 +1332,7 @@ Module Tool
         Dim i, j, k As Integer
         Dim r As Byte
         Dim FNum As Integer
-        Dim Ename As String = "Micro War Replay Data File"
+        Dim Tag As String = "Micro War Replay Data File"
 
         fpath = AddPath(My.Application.Info.DirectoryPath)
         If PS = 5 Then
@@ -1355,7 +1355,7 @@ Module Tool
 
         ' The header order is fixed and must match the readers: a 26-byte ASCII tag, an Int32
         ' version, a 3-byte name, an Int32 slot count, then the per-stage counters.
-        FilePut(1, System.Text.Encoding.ASCII.GetBytes(Ename))
+        FilePut(1, System.Text.Encoding.ASCII.GetBytes(Tag))
         FilePut(1, CInt(ReplayVersion))
         FilePut(1, System.Text.Encoding.ASCII.GetBytes(EntryName))
         FilePut(1, FNum)
@@ -1434,7 +1434,7 @@ ERREND:
     Public Function LoadReplayFile(ByVal ReadFrom As Integer) As Integer
         Dim NowDat As Byte
         Dim fpath As String
-        Dim fstr As String, EName As String
+        Dim fstr As String, Tag As String
         Dim i, j As Integer
         Dim a As Byte
         Dim d As Integer
@@ -1456,8 +1456,8 @@ ERREND:
 
             ' ReadByte(25) holds 26 bytes, exactly the length of the tag string.
             FileGet(1, ReadByte)
-            EName = System.Text.Encoding.ASCII.GetString(ReadByte)
-            If Not (EName = "Micro War Replay Data File") Then
+            Tag = System.Text.Encoding.ASCII.GetString(ReadByte)
+            If Not (Tag = "Micro War Replay Data File") Then
                 MsgBox("リプレイデータが異常です", MsgBoxStyle.Exclamation, "エラー")
                 FileClose()
                 Return EN
@@ -1589,7 +1589,7 @@ EEND:
     End Function
     Public Function LoadReplayHeader(ByVal ReadFrom As Integer, ByRef Score As Integer, ByRef Ratio As Single, ByRef EName As String) As Boolean
         Dim fpath As String
-        Dim EnName As String
+        Dim Tag As String
         Dim i As Integer
         Dim a As Integer
         Dim b As Integer
@@ -1614,8 +1614,8 @@ EEND:
         Dim ReadByte(25) As Byte
 
         FileGet(1, ReadByte)
-        EnName = System.Text.Encoding.ASCII.GetString(ReadByte)
-        If Not (EnName = "Micro War Replay Data File") Then
+        Tag = System.Text.Encoding.ASCII.GetString(ReadByte)
+        If Not (Tag = "Micro War Replay Data File") Then
             FileClose()
             Return 0
         End If

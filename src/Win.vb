@@ -31,7 +31,7 @@ Friend Class Win
 		' Start at 1 because the zoom toggle flips 1 to 2 and grows the window only from 1.
 		Kakudai = 1
 		If count = 2 Then Call _mnuSettei_0_Click(New Object, New System.EventArgs())
-		Inter = Cover(Val(GTools.GetIni("Micro War", "Wait", CStr(17))), 0, 200)
+		Inter = Cover(Val(GTools.GetIni("Micro War", "Wait", "17")), 0, 200)
 		count = Val(GTools.GetIni("Micro War", "JoyStick", "1"))
 		' Reset to 0 so the toggle turns joystick on and checks its menu; any nonzero ini value
 		' counts as on.
@@ -124,11 +124,6 @@ Friend Class Win
 	Private Sub _mnuHelp_0_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles _mnuHelp_0.Click
 		'Help
 		Dim FullPath As String
-		Dim hwnd As Integer = 0
-		Dim lpOperation As String = ""
-		Dim lpDirectory As String = ""
-		Dim lpParameters As String = ""
-		Dim nShowCmd As Integer = 1
 
 		'ヘルプファイルのフルパス取得
 		'(カレントディレクトリのファイルとして指定)
@@ -138,7 +133,7 @@ Friend Class Win
 		End If
 		FullPath = FullPath & "index.html"
 
-		ShellExecute(hwnd, lpOperation, FullPath, lpParameters, lpDirectory, nShowCmd)
+		ShellExecute(0, "", FullPath, "", "", 1)
 	End Sub
 
 	Private Sub _mnuSettei_1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _mnuSettei_1.Click
