@@ -188,13 +188,11 @@ End Function
 
 	Public Function GetMIDFileName(ByRef InitDir As String) As String
 		Dim O As OPENFILENAME
-		Dim DirWork As String
-		DirWork = InitDir
 		With O
 			' The dialog checks this size, so it must be set before the call.
 			.lStructSize = Marshal.SizeOf(O)
 			.hwndOwner = 0&
-			.lpstrInitialDir = DirWork
+			.lpstrInitialDir = InitDir
 			.hInstance = Marshal.GetHINSTANCE(Reflection.Assembly.GetExecutingAssembly.GetModules()(0)).ToInt32
 			.lpstrFilter = "MIDファイル" & vbNullChar & "*.mid" & vbNullChar
 			.nFilterIndex = 1
@@ -206,7 +204,6 @@ End Function
 			.lpstrDefExt = "mid"
 			GetOpenFileName(O)
 		End With
-		InitDir = DirWork
 		' The name is returned with its trailing Chr(0) padding. If the dialog is cancelled, the
 		' string is all Chr(0).
 		Return O.lpstrFile

@@ -418,16 +418,15 @@ SKIPDRAW:
 
     '------------------------------------------------------------------
     Public Sub CheckCrash()                     '敵との当たり判定
-        Dim i As Integer, MX As Integer, MY As Integer
+        Dim i As Integer, TamaX As Integer, TamaY As Integer
         Dim k As Integer, Tmp As Single, HitFlag As Boolean
         Dim ExistTama As Boolean
 
         For i = 0 To 8                           '自機の弾と敵
             With Tool.MTama(i)
-                ' The local MX and MY hide the ship-position names. In this loop they hold the
-                ' shot's position, converted to whole pixels.
-                MX = .x
-                MY = .y
+                ' TamaX and TamaY hold the shot's position, converted to whole pixels.
+                TamaX = .x
+                TamaY = .y
                 ExistTama = .Shown
                 If ExistTama Then
                     For k = 0 To Tool.NumE
@@ -436,34 +435,34 @@ SKIPDRAW:
                                 HitFlag = False                 '敵を移動
 
                                 If .HitShape = 0 Then
-                                    If Math.Abs(.x - MX) < Tool.EW(.EType) + 1 And Math.Abs(.y - MY) < Tool.EH(.EType) + 1 And .Shown And ExistTama Then HitFlag = True
+                                    If Math.Abs(.x - TamaX) < Tool.EW(.EType) + 1 And Math.Abs(.y - TamaY) < Tool.EH(.EType) + 1 And .Shown And ExistTama Then HitFlag = True
                                 Else
                                     If .EType = 37 Then                 '敵と当たり判定
-                                        If Math.Abs(.x - MX) < Tool.EW(.EType) + 1 And Math.Abs(.y - MY) < Tool.EH(.EType) + 3 And .Shown And ExistTama Then HitFlag = True
+                                        If Math.Abs(.x - TamaX) < Tool.EW(.EType) + 1 And Math.Abs(.y - TamaY) < Tool.EH(.EType) + 3 And .Shown And ExistTama Then HitFlag = True
                                     ElseIf .EType = 21 Then
-                                        Tmp = Math.Sqrt(Math.Pow(MX - .x, 2) + Math.Pow(MY - .y, 2))
+                                        Tmp = Math.Sqrt(Math.Pow(TamaX - .x, 2) + Math.Pow(TamaY - .y, 2))
                                         If Tmp < .Param1 And .Shown And ExistTama Then
                                             ' Inside radius Param1, the distance from the axis at
                                             ' angle Param3 must not exceed Param1 * sin(Param2).
                                             ' This is the same rectangle that DrawEnemy fills.
-                                            If Math.Abs(Tmp * Math.Sin((Tool.Kakudo(MX, MY, .x, .y) - .Param3) * Tool.RADIAN)) <= .Param1 * Math.Sin(.Param2 * Tool.RADIAN) Then HitFlag = True
+                                            If Math.Abs(Tmp * Math.Sin((Tool.Kakudo(TamaX, TamaY, .x, .y) - .Param3) * Tool.RADIAN)) <= .Param1 * Math.Sin(.Param2 * Tool.RADIAN) Then HitFlag = True
                                         End If
                                     ElseIf .EType = 46 Then
                                         ' There are two boxes of half the height, 4 + Param3 above
                                         ' and below the centre, matching the two sprite halves
                                         ' drawn apart.
-                                        If Math.Abs(.x - MX) < Tool.EW(.EType) And Math.Abs(.y - 4 - .Param3 - MY) < Tool.EH(.EType) / 2 And .Shown And ExistTama Then HitFlag = True
-                                        If Math.Abs(.x - MX) < Tool.EW(.EType) And Math.Abs(.y + 4 + .Param3 - MY) < Tool.EH(.EType) / 2 And .Shown And ExistTama Then HitFlag = True
+                                        If Math.Abs(.x - TamaX) < Tool.EW(.EType) And Math.Abs(.y - 4 - .Param3 - TamaY) < Tool.EH(.EType) / 2 And .Shown And ExistTama Then HitFlag = True
+                                        If Math.Abs(.x - TamaX) < Tool.EW(.EType) And Math.Abs(.y + 4 + .Param3 - TamaY) < Tool.EH(.EType) / 2 And .Shown And ExistTama Then HitFlag = True
                                     ElseIf .EType = 31 Then '角系と当たり判定
                                         ' This shape is a vertical bar from x + 8 to x + 24
                                         ' spanning 32 pixels up and down, plus a horizontal bar
                                         ' from x - 24 to x + 8 that is 6 pixels high each way.
-                                        If MX >= .x + 8 And MX <= .x + 8 + 16 And Math.Abs(MY - .y) <= 32 Then HitFlag = True
-                                        If MX < .x + 8 And MX > .x - 16 - 8 And Math.Abs(MY - .y) <= 4 + 2 Then HitFlag = True
+                                        If TamaX >= .x + 8 And TamaX <= .x + 8 + 16 And Math.Abs(TamaY - .y) <= 32 Then HitFlag = True
+                                        If TamaX < .x + 8 And TamaX > .x - 16 - 8 And Math.Abs(TamaY - .y) <= 4 + 2 Then HitFlag = True
                                         If Not .Shown Or Not ExistTama Then HitFlag = False
                                     ElseIf .EType = 32 Then '円型系と当たり判定
                                         ' 1024 is 32 squared, so this is a circle of radius 32.
-                                        If Math.Pow(.x - MX, 2) + Math.Pow(.y - MY, 2) <= 1024 Then HitFlag = True
+                                        If Math.Pow(.x - TamaX, 2) + Math.Pow(.y - TamaY, 2) <= 1024 Then HitFlag = True
                                         If Not .Shown Or Not ExistTama Then HitFlag = False
                                     End If
                                 End If
